@@ -1,6 +1,5 @@
 Option Compare Text
 Imports System.Data.SqlClient
-Imports System.Data.SqlDbType
 
 ''' <summary>
 ''' Every data method builds its own SqlConnection from m_Connection's string. m_CONN is used only

@@ -564,7 +564,7 @@ Partial Public Class clsLoggerInterfacemain
         Try
 
             Select Case m_ProtocolID
-                Case ProtocolID.Parto
+                Case WelreLix.ProtocolID.Parto
                     Do While Bus_Busy = True
                         Application.DoEvents()
                     Loop

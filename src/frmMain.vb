@@ -36,6 +36,7 @@ Partial Public Class frmMain
     Dim IsCanceled As Boolean = False
     Dim tblSensors_Main_Ref As DataTable
     Dim softwareversion = 2.4
+    Dim logcount As Integer
     Dim ExcellIsOpen As Boolean = False
     Dim busy_logfile As Boolean = False
 

@@ -1,0 +1,115 @@
+Imports System.Reflection
+Imports Microsoft.Win32
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Test helpers: the registry key the program reads, the main window as the program's start
+''' makes it (the default instance), and a watcher that answers the program's modal dialogs.
+''' </summary>
+Public Module Ui
+    Public Const RegAdd As String = "Software\Lordabex\AWS\Config"
+
+    ''' <summary>Starts from an empty settings key holding only the given values.</summary>
+    Public Sub Settings(ParamArray NameValues() As String)
+        Registry.LocalMachine.DeleteSubKeyTree(RegAdd, False)
+        Dim Key = Registry.LocalMachine.CreateSubKey(RegAdd)
+        For I As Integer = 0 To NameValues.Length - 1 Step 2
+            Key.SetValue(NameValues(I), NameValues(I + 1))
+        Next
+        Key.Close()
+    End Sub
+
+    Public Function Setting(Name As String) As String
+        Using Key = Registry.LocalMachine.OpenSubKey(RegAdd)
+            Return CStr(Key.GetValue(Name))
+        End Using
+    End Function
+
+    ''' <summary>The main form's default instance, made and loaded as the program's start does.</summary>
+    Public Function MainForm() As frmMain
+        Dim Main As frmMain = Global.WelreLix.My.MyProject.Forms.frmMain
+        Main.Show()
+        Application.DoEvents()
+        Return Main
+    End Function
+
+    Public Sub CloseMain()
+        Dim Main As frmMain = Global.WelreLix.My.MyProject.Forms.frmMain
+        Main.Timer1.Enabled = False
+        Main.BUS_Interface.SPort.Close()
+        Main.Dispose()
+        Global.WelreLix.My.MyProject.Forms.frmMain = Nothing
+    End Sub
+
+    ''' <summary>A control of the form by its name, for those the form keeps private.</summary>
+    Public Function Find(Of T As Control)(F As Form, Name As String) As T
+        Return DirectCast(F.Controls.Find(Name, True).Single(), T)
+    End Function
+
+    ''' <summary>Pumps the message loop until the condition holds or the seconds run out.</summary>
+    Public Function WaitFor(Condition As Func(Of Boolean), Seconds As Double) As Boolean
+        Dim Until As Date = Now.AddSeconds(Seconds)
+        Do Until Condition()
+            If Now > Until Then Return False
+            Application.DoEvents()
+            Threading.Thread.Sleep(10)
+        Loop
+        Return True
+    End Function
+End Module
+
+''' <summary>
+''' Answers the modal dialogs that open while it lives: message boxes are recorded and answered
+''' from Answers (OK when empty); any other modal form is handed to OnForm.
+''' </summary>
+Public Class Dialogs
+    Implements IDisposable
+    Public ReadOnly Texts As New List(Of String)
+    Public ReadOnly Answers As New Queue(Of DialogResult)
+    Public OnForm As Action(Of Form)
+    Private ReadOnly Seen As New HashSet(Of Form)
+    Private WithEvents Watch As New Timer With {.Interval = 50, .Enabled = True}
+
+    Public Sub New(ParamArray Answers() As DialogResult)
+        For Each A In Answers
+            Me.Answers.Enqueue(A)
+        Next
+    End Sub
+
+    Private Sub Watch_Tick(sender As Object, e As EventArgs) Handles Watch.Tick
+        For Each F As Form In Application.OpenForms.Cast(Of Form).ToList()
+            If Seen.Contains(F) OrElse Not F.Visible Then Continue For
+            If F.GetType().Name = "MessageBoxForm" Then
+                Seen.Add(F)
+                Texts.Add(CStr(F.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(F)))
+                F.DialogResult = If(Answers.Count > 0, Answers.Dequeue(), DialogResult.OK)
+            ElseIf F.Modal AndAlso OnForm IsNot Nothing Then
+                Seen.Add(F)
+                Dim Handler = OnForm
+                F.BeginInvoke(Sub() Handler(F))
+            End If
+        Next
+    End Sub
+
+    ''' <summary>Types a path into an open or save file dialog and presses its accept button.</summary>
+    Public Shared Sub ChooseFile(F As Form, Path As String)
+        Dim All = Descendants(F)
+        Dim Name = All.OfType(Of ComboBox)().First(Function(C) C.DropDownStyle = ComboBoxStyle.DropDown)
+        Name.Text = Path
+        All.OfType(Of Button)().First(Function(B) B.Text.Contains("Save") OrElse B.Text.Contains("Open")).PerformClick()
+    End Sub
+
+    Public Shared Function Descendants(C As Control) As List(Of Control)
+        Dim All As New List(Of Control)
+        For Each Child As Control In C.Controls
+            All.Add(Child)
+            All.AddRange(Descendants(Child))
+        Next
+        Return All
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Watch.Dispose()
+    End Sub
+End Class
