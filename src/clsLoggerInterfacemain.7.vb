@@ -30,12 +30,10 @@ Tbl1R1:
                     And status <> "WaitFor01ZResponse" And
                     status <> "WaitFor01ZOKResponse" And status <> "CONNECTED" Then
 
-                    ' Control characters and LF are removed but CR is kept. Buff_Ready tells the
-                    ' reader that res_buffer holds a complete reply.
+                    ' SI and LF are removed; CR and ACK are kept, since the set commands look for
+                    ' ACK. Buff_Ready tells the reader that res_buffer holds a complete reply.
                     s_buffer = s_buffer.Replace(Chr(15), "")
-                    s_buffer = s_buffer.Replace(Chr(6), "")
                     s_buffer = s_buffer.Replace(vbLf, "")
-                    s_buffer = s_buffer.Replace(Chr(6), "")
                     res_buffer = s_buffer
                     s_buffer = ""
                     Bus_Busy = False
@@ -297,9 +295,7 @@ Tblperto:
                    status <> "WaitFor01ZOKResponse" And status <> "CONNECTED" Then
 
                     s_buffer = s_buffer.Replace(Chr(15), "")
-                    s_buffer = s_buffer.Replace(Chr(6), "")
                     s_buffer = s_buffer.Replace(vbLf, "")
-                    s_buffer = s_buffer.Replace(Chr(6), "")
                     res_buffer = s_buffer
                     s_buffer = ""
                     Bus_Busy = False
@@ -562,6 +558,14 @@ Tblperto:
         ' Disabling itself makes the timeout fire once per arming.
         tmrWaitingTimeout.Enabled = False
         Waiting_timeout = True
+    End Sub
+
+    Private Sub tmrMonoReceive_Elapsed() Handles tmrMonoReceive.Elapsed
+        Try
+            If SPort.IsOpen AndAlso SPort.BytesToRead > 0 Then SPort_DataReceived(SPort, Nothing)
+        Catch ex As Exception
+        End Try
+        tmrMonoReceive.Start()
     End Sub
 
     Public Sub tmrIdelCounter_Tick() Handles tmrIdelCounter.Elapsed

@@ -20,6 +20,8 @@ Partial Public Class clsLoggerInterfacemain
     Public WithEvents SamplingTimer As New System.Timers.Timer
     Public WithEvents tmrWaitingTimeout As New System.Timers.Timer
     Public WithEvents tmrIdelCounter As New System.Timers.Timer
+    ' Mono never raises SPort.DataReceived, so there this timer hands the waiting bytes to its handler.
+    Public WithEvents tmrMonoReceive As New System.Timers.Timer(5) With {.AutoReset = False, .Enabled = Type.GetType("Mono.Runtime") IsNot Nothing}
 
     Public Lufft_Module_List As New List(Of clsModule_Details)
     Public Channels_Active As Byte = 0

@@ -250,7 +250,7 @@ Partial Public Class frmMain
 
             Catch ex As Exception
                 ' An already open port counts as success and the write goes on.
-                If ex.Message.Contains("The port is already open") Then
+                If ex.Message Like "*port is already open*" Then
 
                 Else
                     txtStatus.SelectionColor = Color.Red

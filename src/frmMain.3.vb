@@ -355,7 +355,7 @@ Partial Public Class frmMain
             ' The check matches the exception's message text. A port that is already open counts
             ' as success and the import goes on. Any other failure re-enables the buttons and
             ' stops.
-            If ex.Message.Contains("The port is already open") Then
+            If ex.Message Like "*port is already open*" Then
             Else
                 txtStatus.SelectionColor = Color.Red
                 txtStatus.AppendText("Port can not open in  " & GetRegKey(regAdd, "COMPort") & vbNewLine)

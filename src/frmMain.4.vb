@@ -61,7 +61,7 @@ Partial Public Class frmMain
 
             Catch ex As Exception
                 ' An "already open" error is matched on its message text and treated as success.
-                If ex.Message.Contains("The port is already open") Then
+                If ex.Message Like "*port is already open*" Then
                 Else
                     txtStatus.SelectionColor = Color.Red
                     txtStatus.AppendText("Port can not been opened in  " & GetRegKey(regAdd, "COMPort") & vbCrLf)

@@ -45,7 +45,7 @@ Public Class frmSettings
             ' Parity.
             SetRegKey(regAdd, "COMPort", cmbConnectUsing.SelectedItem)
             SetRegKey(regAdd, "BaudRate", cmbBitPer.SelectedItem)
-            SetRegKey(regAdd, "DataBits", cmbDatabit.SelectedItem)
+            SetRegKey(regAdd, "Databits", cmbDatabit.SelectedItem)
             SetRegKey(regAdd, "RTSENABLED", cmbRTS.SelectedItem)
             SetRegKey(regAdd, "HANDSHAKING", cmbHandshake.SelectedItem)
             SetRegKey(regAdd, "SaveOnlineInFie", CheckBox1.Checked)
@@ -207,8 +207,6 @@ Public Class frmSettings
         End Try
 
         Try
-            ' Registry value names are case-insensitive, so this reads what OK saves as
-            ' "DataBits".
             cmbDatabit.SelectedItem = GetRegKey(regAdd, "Databits")
             If cmbDatabit.SelectedItem = "" Then cmbDatabit.SelectedIndex = 0
         Catch ex As Exception

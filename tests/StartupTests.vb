@@ -41,7 +41,7 @@ Public Class StartupTests
             Assert.Equal("19200", Setting("BaudRate"))
             Assert.Equal("o", Setting("Parity"))
             Assert.Equal("9", Setting("ProtocolID"))
-            Assert.True(Find(Of Button)(Main, "btnReadEDT").Enabled)
+            Assert.True(Ctl(Main, "btnReadEDT").Enabled)
             Assert.Contains("If you change anything please reopen the program. ", D.Texts)
             CloseMain()
         End Using
@@ -72,9 +72,9 @@ Public Class StartupTests
             WaitFor(Function() D.Texts.Count > 0, 5)
             Main.Timer1.Enabled = False
             Main.TabControl1.SelectedIndex = 1
-            Find(Of TextBox)(Main, "txtName").Text = "AWS-STATION-01"
-            Find(Of TextBox)(Main, "txtserial").Text = "123456"
-            Find(Of TextBox)(Main, "txttotalchannel").Text = "2"
+            Ctl(Main, "txtName").Text = "AWS-STATION-01"
+            Ctl(Main, "txtserial").Text = "123456"
+            Ctl(Main, "txttotalchannel").Text = "2"
             Main.DGWDiscription.Rows.Add("01", "Temperature", "Celcius(C)", "0", "1.00", "0001")
             Main.DGWDiscription.Rows.Add("02", "Humidity", "Percent(%)", "1", "2.00", "0000")
             Main.btnSaveconfig.PerformClick()

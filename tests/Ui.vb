@@ -1,3 +1,4 @@
+Imports System.Diagnostics
 Imports System.Reflection
 Imports Microsoft.Win32
 
@@ -9,6 +10,36 @@ Imports Microsoft.Win32
 ''' </summary>
 Public Module Ui
     Public Const RegAdd As String = "Software\Lordabex\AWS\Config"
+
+    Public Const Port As String = "/dev/ttyUSB90"
+
+    ''' <summary>
+    ''' (Re)starts the logger stand-in the README's way (stubs/start), which also writes the
+    ''' settings that point the program at it.
+    ''' </summary>
+    Public Sub StandIn(Protocol As Integer, Optional Loggers As Integer = 1)
+        Dim Script = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "start"))
+        Dim Info As New ProcessStartInfo("bash", $"""{Script}"" {Protocol} {Loggers}") With {.UseShellExecute = False}
+        Using P = Process.Start(Info)
+            P.WaitForExit()
+            If P.ExitCode <> 0 Then Throw New Exception("stubs/start failed")
+        End Using
+        Threading.Thread.Sleep(500)
+    End Sub
+
+    ''' <summary>Sets single values, keeping the others.</summary>
+    Public Sub SetSetting(ParamArray NameValues() As String)
+        Using Key = Registry.LocalMachine.CreateSubKey(RegAdd)
+            For I As Integer = 0 To NameValues.Length - 1 Step 2
+                Key.SetValue(NameValues(I), NameValues(I + 1))
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>A control that the form keeps private, late bound.</summary>
+    Public Function Ctl(F As Form, Name As String) As Object
+        Return F.Controls.Find(Name, True).Single()
+    End Function
 
     ''' <summary>Starts from an empty settings key holding only the given values.</summary>
     Public Sub Settings(ParamArray NameValues() As String)
@@ -41,11 +72,6 @@ Public Module Ui
         Main.Dispose()
         Global.WelreLix.My.MyProject.Forms.frmMain = Nothing
     End Sub
-
-    ''' <summary>A control of the form by its name, for those the form keeps private.</summary>
-    Public Function Find(Of T As Control)(F As Form, Name As String) As T
-        Return DirectCast(F.Controls.Find(Name, True).Single(), T)
-    End Function
 
     ''' <summary>Pumps the message loop until the condition holds or the seconds run out.</summary>
     Public Function WaitFor(Condition As Func(Of Boolean), Seconds As Double) As Boolean
@@ -86,6 +112,8 @@ Public Class Dialogs
                 F.DialogResult = If(Answers.Count > 0, Answers.Dequeue(), DialogResult.OK)
             ElseIf F.Modal AndAlso OnForm IsNot Nothing Then
                 Seen.Add(F)
+                ' A file dialog opens again as the same form.
+                AddHandler F.VisibleChanged, Sub() If Not F.Visible Then Seen.Remove(F)
                 Dim Handler = OnForm
                 F.BeginInvoke(Sub() Handler(F))
             End If

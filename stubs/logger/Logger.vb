@@ -1,0 +1,128 @@
+' A stand-in for the data loggers on the serial line (a device, not rebuilt): it opens one end of
+' a pseudo-terminal pair and answers the "$" + address + command + CR commands of protocols 11
+' and 9 as one or more loggers at addresses 01, 02, ... Each logger keeps its own state (name,
+' serial, channel lines, clock, interval) and every answer is computed from it.
+' Usage: mono LoggerStandIn.exe <pty> [protocol 11|9] [loggers]
+Imports System.IO
+Imports System.Text
+
+Public Class Logger
+    Public Name As String
+    Public Serial As String
+    Public Lines As New List(Of String)
+    Public ClockOffset As TimeSpan = TimeSpan.Zero
+    Public IntervalSeconds As Integer = 600
+    Public Scan As Integer = 10
+    Public Model As String
+
+    Public ReadOnly Property Clock As Date
+        Get
+            Return Date.Now + ClockOffset
+        End Get
+    End Property
+
+    Public Sub New(Address As Integer, Protocol As Integer)
+        Name = "AWS-STATION-" & Address.ToString("00")
+        Serial = (123455 + Address).ToString()
+        Model = If(Protocol = 9, "DL400-XX", "DL222-XX")
+        ' Temperature, humidity, wind speed and air pressure, with the ids of the PTN tables.
+        For Each IdUnit In {"0201", "0302", "0504", "0606"}
+            Lines.Add(If(Protocol = 9, IdUnit & "0|X*1+0|AVG|01|X|1", IdUnit & "0 1.00 0.00"))
+        Next
+    End Sub
+
+    ''' <summary>The answer to one command (address already taken off), or Nothing for none.</summary>
+    Public Function Answer(Command As String) As String
+        Const ACK As String = ChrW(6)
+        Select Case True
+            Case Command = "S"
+                Return "=" & Name.PadRight(20).Substring(0, 20) & Serial.PadRight(6).Substring(0, 6) & Lines.Count.ToString("X2") & vbCr
+            Case Command = "V"
+                Return "=Lordabex01" & Model & "01.0006.01" & vbCr
+            Case Command = "ZCFG?"
+                Return "=" & If(Lines.Count > 0, "1", "0") & vbCr
+            Case Command = "ZCN?"
+                Return "=" & Lines.Count & vbCr
+            Case Command.StartsWith("ZCN=")
+                Dim Count = CInt(Command.Substring(4))
+                Do While Lines.Count > Count : Lines.RemoveAt(Lines.Count - 1) : Loop
+                Do While Lines.Count < Count : Lines.Add("") : Loop
+                Return "OK" & vbCr
+            Case Command.StartsWith("B")
+                Dim Index = Convert.ToInt32(Command.Substring(1, 2), 16)
+                Return "=" & If(Index < Lines.Count, Lines(Index), "") & vbCr
+            Case Command.StartsWith("A")
+                Dim Index = Convert.ToInt32(Command.Substring(1, 2), 16)
+                Do While Lines.Count <= Index : Lines.Add("") : Loop
+                Lines(Index) = Command.Substring(3)
+                Return "OK" & vbCr
+            Case Command = "D"
+                Lines.Clear()
+                Return "OK" & vbCr
+            Case Command.StartsWith("L")
+                Name = Command.Substring(1)
+                Return "OK" & vbCr
+            Case Command.StartsWith("K")
+                Serial = Command.Substring(1)
+                Return "OK" & vbCr
+            Case Command = "H"
+                Return "=" & Clock.ToString("yyMMddHHmmss") & vbCr
+            Case Command.StartsWith("G")
+                ClockOffset = Date.ParseExact(Command.Substring(1), "yyMMddHHmmss", Nothing) - Date.Now
+                Return ACK
+            Case Command = "X"
+                Return "=" & Scan.ToString("00") & IntervalSeconds.ToString("00000") & vbCr
+            Case Command.StartsWith("Y")
+                Scan = CInt(Command.Substring(1, 2))
+                IntervalSeconds = CInt(Command.Substring(3))
+                Return ACK
+            Case Command = "ZWD"
+                Return "OK" & vbCr
+        End Select
+        Return Nothing
+    End Function
+End Class
+
+Module Program
+    Public Loggers As New Dictionary(Of Integer, Logger)
+
+    Sub Main(Args() As String)
+        Dim Protocol = If(Args.Length > 1, CInt(Args(1)), 11)
+        For Address = 1 To If(Args.Length > 2, CInt(Args(2)), 1)
+            Loggers(Address) = New Logger(Address, Protocol)
+        Next
+        Using Port As New FileStream(Args(0), FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite, 1)
+            Dim Pending As New StringBuilder
+            Dim Buffer(255) As Byte
+            Do
+                Dim Count = Port.Read(Buffer, 0, Buffer.Length)
+                If Count = 0 Then Threading.Thread.Sleep(20) : Continue Do
+                Pending.Append(Encoding.ASCII.GetString(Buffer, 0, Count))
+                Dim Text = Pending.ToString()
+                Dim Ending = Text.IndexOf(vbCr)
+                Do While Ending >= 0
+                    Dim Reply = Handle(Text.Substring(0, Ending).Trim(ChrW(10)))
+                    If Reply IsNot Nothing Then
+                        Dim Bytes = Encoding.ASCII.GetBytes(Reply)
+                        Port.Write(Bytes, 0, Bytes.Length)
+                        Port.Flush()
+                    End If
+                    Text = Text.Substring(Ending + 1)
+                    Ending = Text.IndexOf(vbCr)
+                Loop
+                Pending.Clear().Append(Text)
+            Loop
+        End Using
+    End Sub
+
+    ''' <summary>Answers "$aa&lt;command&gt;" for a logger at address aa; silence for any other.</summary>
+    Function Handle(Line As String) As String
+        Dim Start = Line.LastIndexOf("$")
+        If Start < 0 OrElse Line.Length < Start + 3 Then Return Nothing
+        Dim Address As Integer
+        If Not Integer.TryParse(Line.Substring(Start + 1, 2), Globalization.NumberStyles.HexNumber, Nothing, Address) Then Return Nothing
+        If Not Loggers.ContainsKey(Address) Then Return Nothing
+        Console.WriteLine("<- " & Line)
+        Return Loggers(Address).Answer(Line.Substring(Start + 3))
+    End Function
+End Module
