@@ -64,16 +64,17 @@ Partial Public Class frmMain
 
 
                         For j As Integer = 0 To igw.dataloggers.Item(i).Sensors.Count - 1
-                            DGRD.Rows.Add()
-                            DGRD.Rows(j).Cells("ChannelName").Value = igw.dataloggers.Item(i).Sensors.Item(j).Sensor_Name
-                            DGRD.Rows(j).Cells("SensorValue").Value = igw.dataloggers.Item(i).Sensors.Item(j).Sensor_Value
-                            DGRD.Rows(j).Cells("MeasurementUnit").Value = igw.dataloggers.Item(i).Sensors.Item(j).Sensor_Unit
-                            DGRD.Rows(j).Cells("LastValueUpdatedDateTime").Value = Now.ToString("yyyy/MM/dd HH:mm:ss")
+                            Dim row As Integer = DGRD.Rows.Add()
+                            DGRD.Rows(row).Cells("ChannelName").Value = igw.dataloggers.Item(i).Sensors.Item(j).Sensor_Name
+                            DGRD.Rows(row).Cells("SensorValue").Value = igw.dataloggers.Item(i).Sensors.Item(j).Sensor_Value
+                            DGRD.Rows(row).Cells("MeasurementUnit").Value = igw.dataloggers.Item(i).Sensors.Item(j).Sensor_Unit
+                            DGRD.Rows(row).Cells("LastValueUpdatedDateTime").Value = Now.ToString("yyyy/MM/dd HH:mm:ss")
                             totalText2 += igw.dataloggers.Item(i).Sensors.Item(j).Sensor_Value & Space(25 - (igw.dataloggers.Item(i).Sensors.Item(j).Sensor_Value.ToString.Length))
                         Next
-
-                        WriteOnline(Now.ToString("yyyy/MM/dd") & Space(15) & Now.ToString("HH:mm:ss") & Space(17) & totalText2)
                     Next
+
+                    ' One line a poll, with every logger's values under the header's names.
+                    WriteOnline(Now.ToString("yyyy/MM/dd") & Space(15) & Now.ToString("HH:mm:ss") & Space(17) & totalText2)
                 Catch ex As System.NullReferenceException
                     Dim a = ex
 

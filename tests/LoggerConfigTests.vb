@@ -2,6 +2,8 @@ Imports System.IO
 
 ''' <summary>Read, Write and Import on the Logger Config tab, against the logger stand-in.</summary>
 Public Class LoggerConfigTests
+    Inherits UiTest
+
     Private Function OpenLoggerConfig() As frmMain
         Dim Main = MainForm()
         Main.Timer1.Enabled = False
@@ -33,7 +35,6 @@ Public Class LoggerConfigTests
             Assert.True(Math.Abs((Main.DateTimePickerSynch.Value - Now).TotalSeconds) < 30)
             Assert.Contains("Read from logger finished", Main.txtStatus.Text)
             Assert.Empty(D.Texts)
-            CloseMain()
         End Using
     End Sub
 
@@ -68,7 +69,6 @@ Public Class LoggerConfigTests
             Assert.Equal("20", Ctl(Main, "txtscan").Text)
             Assert.InRange(Main.DateTimePickerSynch.Value, New Date(2024, 1, 2, 3, 4, 5), New Date(2024, 1, 2, 3, 5, 5))
             Assert.Empty(D.Texts)
-            CloseMain()
         End Using
     End Sub
     <Fact>
@@ -93,7 +93,6 @@ Public Class LoggerConfigTests
             Assert.Empty(D.Texts)
             Main.btnImportConfig.PerformClick()
             Assert.Equal({"File is not in Config format."}, D.Texts)
-            CloseMain()
         End Using
     End Sub
 
@@ -113,7 +112,6 @@ Public Class LoggerConfigTests
             Assert.Equal({Message}, D.Texts)
             Assert.DoesNotContain("Write", Main.txtStatus.Text)
             Assert.DoesNotContain("$01", File.ReadAllText("/tmp/welrelix/logger.log"))
-            CloseMain()
         End Using
     End Sub
 End Class

@@ -2,6 +2,8 @@ Imports System.IO
 
 ''' <summary>Start-up, Settings, About and Export Config, through the main window's own handlers.</summary>
 Public Class StartupTests
+    Inherits UiTest
+
     Private Sub Start(ParamArray Extra() As String)
         Settings({"WMOCode", "40754", "ProtocolID", "11", "COMPort", "/dev/ttyNONE", "BaudRate", "9600",
                   "Databits", "8", "Parity", "e", "RTSENABLED", "True"}.Concat(Extra).ToArray())
@@ -18,7 +20,6 @@ Public Class StartupTests
             Assert.Equal({"Station View", "Logger Config", "Only Read log"}, Main.TabControl1.TabPages.Cast(Of TabPage).Select(Function(T) T.Text).ToArray())
             Assert.StartsWith("SPort.Open", D.Texts.Single())
             Assert.Equal("True", Setting("PARTO-ADV-CMD"))
-            CloseMain()
         End Using
     End Sub
 
@@ -43,7 +44,6 @@ Public Class StartupTests
             Assert.Equal("9", Setting("ProtocolID"))
             Assert.True(Ctl(Main, "btnReadEDT").Enabled)
             Assert.Contains("If you change anything please reopen the program. ", D.Texts)
-            CloseMain()
         End Using
     End Sub
 
@@ -58,7 +58,6 @@ Public Class StartupTests
                        End Sub
             MainForm().AboutToolStripMenuItem.PerformClick()
             Assert.Equal("Galridex V2.6", Title)
-            CloseMain()
         End Using
     End Sub
 
@@ -83,7 +82,6 @@ Public Class StartupTests
             Assert.Equal("LOGGERNAME=AWS-STATION-01;", Lines(5))
             Assert.Equal("CHANNELNUMBER=2;", Lines(7))
             Assert.Equal({"0102010 1.00 0001;", "0203021 2.00 0000;"}, Lines.Skip(10).ToArray())
-            CloseMain()
         End Using
     End Sub
 End Class

@@ -85,6 +85,15 @@ Public Module Ui
     End Function
 End Module
 
+''' <summary>Closes the main window after each test, passed or failed.</summary>
+Public MustInherit Class UiTest
+    Implements IDisposable
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        CloseMain()
+    End Sub
+End Class
+
 ''' <summary>
 ''' Answers the modal dialogs that open while it lives: message boxes are recorded and answered
 ''' from Answers (OK when empty); any other modal form is handed to OnForm.

@@ -1,8 +1,11 @@
 ' A stand-in for the data loggers on the serial line (a device, not rebuilt): it opens one end of
 ' a pseudo-terminal pair and answers the "$" + address + command + CR commands of protocols 11
 ' and 9 as one or more loggers at addresses 01, 02, ... Each logger keeps its own state (name,
-' serial, channel lines, clock, interval) and every answer is computed from it.
+' serial, channel lines, clock, interval, log store) and every answer is computed from it: the
+' readings are a function of the logger's clock, and each logging interval adds an average,
+' minimum and maximum record set to the store.
 ' Usage: mono LoggerStandIn.exe <pty> [protocol 11|9] [loggers]
+Imports System.Globalization
 Imports System.IO
 Imports System.Text
 
@@ -14,6 +17,11 @@ Public Class Logger
     Public IntervalSeconds As Integer = 600
     Public Scan As Integer = 10
     Public Model As String
+    ' The log store: one record a line ("=1" average, "=2" minimum, "=3" maximum), the first Read
+    ' of them already handed out, and the time of the last record set.
+    Public Records As New List(Of String)
+    Public Read As Integer
+    Public LastLogged As Date
 
     Public ReadOnly Property Clock As Date
         Get
@@ -29,11 +37,48 @@ Public Class Logger
         For Each IdUnit In {"0201", "0302", "0504", "0606"}
             Lines.Add(If(Protocol = 9, IdUnit & "0|X*1+0|AVG|01|X|1", IdUnit & "0 1.00 0.00"))
         Next
+        ' Some record sets are already stored when the logger starts.
+        LastLogged = Clock.AddSeconds(-5 * IntervalSeconds)
+    End Sub
+
+    ''' <summary>A channel's reading at a time: a slow wave around a level that suits its sensor.</summary>
+    Public Function Reading(Channel As Integer, At As Date) As Double
+        Dim Id = If(Lines(Channel).Length >= 2, Convert.ToInt32(Lines(Channel).Substring(0, 2), 16) Mod 32, 0)
+        Dim Level, Swing As Double
+        Select Case Id
+            Case 2 : Level = 20 : Swing = 5
+            Case 3 : Level = 50 : Swing = 20
+            Case 4 : Level = 180 : Swing = 170
+            Case 5 : Level = 5 : Swing = 4
+            Case 6 : Level = 1013 : Swing = 5
+            Case Else : Level = 10 : Swing = 5
+        End Select
+        Return Math.Round(Level + Swing * Math.Sin(2 * Math.PI * ((At - Date.Today).TotalSeconds / 347 + Channel / 7.0)), 2)
+    End Function
+
+    ''' <summary>One value a channel, each followed by the separator.</summary>
+    Private Function Values(Value As Func(Of Integer, Double), Separator As String) As String
+        Return String.Concat(Enumerable.Range(0, Lines.Count).Select(Function(C) Value(C).ToString("0.00", CultureInfo.InvariantCulture) & Separator))
+    End Function
+
+    ''' <summary>Stores an average, minimum and maximum record set for each interval that has ended.</summary>
+    Public Sub Log()
+        If Clock < LastLogged OrElse (Clock - LastLogged).TotalSeconds > 100 * IntervalSeconds Then LastLogged = Clock
+        Do While (Clock - LastLogged).TotalSeconds >= IntervalSeconds
+            Dim Start = LastLogged
+            Dim Samples = Enumerable.Range(1, 10).Select(Function(K) Start.AddSeconds(IntervalSeconds * K / 10.0)).ToList()
+            Dim Stamp = Start.AddSeconds(IntervalSeconds).ToString("yyMMddHHmmss")
+            Records.Add("=1" & Stamp & ";" & Values(Function(C) Math.Round(Samples.Average(Function(T) Reading(C, T)), 2), ";"))
+            Records.Add("=2" & Stamp & ";" & Values(Function(C) Samples.Min(Function(T) Reading(C, T)), ";"))
+            Records.Add("=3" & Stamp & ";" & Values(Function(C) Samples.Max(Function(T) Reading(C, T)), ";"))
+            LastLogged = Start.AddSeconds(IntervalSeconds)
+        Loop
     End Sub
 
     ''' <summary>The answer to one command (address already taken off), or Nothing for none.</summary>
     Public Function Answer(Command As String) As String
         Const ACK As String = ChrW(6)
+        Log()
         Select Case True
             Case Command = "S"
                 Return "=" & Name.PadRight(20).Substring(0, 20) & Serial.PadRight(6).Substring(0, 6) & Lines.Count.ToString("X2") & vbCr
@@ -69,6 +114,7 @@ Public Class Logger
                 Return "=" & Clock.ToString("yyMMddHHmmss") & vbCr
             Case Command.StartsWith("G")
                 ClockOffset = Date.ParseExact(Command.Substring(1), "yyMMddHHmmss", Nothing) - Date.Now
+                LastLogged = Clock
                 Return ACK
             Case Command = "X"
                 Return "=" & Scan.ToString("00") & IntervalSeconds.ToString("00000") & vbCr
@@ -78,6 +124,20 @@ Public Class Logger
                 Return ACK
             Case Command = "ZWD"
                 Return "OK" & vbCr
+            Case Command.StartsWith("R")
+                Return "=" & Reading(Convert.ToInt32(Command.Substring(1, 2), 16), Clock).ToString("0.00", CultureInfo.InvariantCulture) & vbCr
+            Case Command = "ZRT"
+                Return Values(Function(C) Reading(C, Clock), "|") & vbCr
+            Case Command = "N"
+                Return "=" & (Records.Count - Read) & vbCr
+            Case Command = "E"
+                If Read >= Records.Count Then Return "=" & vbCr
+                Read += 1
+                Return Records(Read - 1) & vbCr
+            Case Command = "C"
+                Records.Clear()
+                Read = 0
+                Return ACK
         End Select
         Return Nothing
     End Function
@@ -120,7 +180,7 @@ Module Program
         Dim Start = Line.LastIndexOf("$")
         If Start < 0 OrElse Line.Length < Start + 3 Then Return Nothing
         Dim Address As Integer
-        If Not Integer.TryParse(Line.Substring(Start + 1, 2), Globalization.NumberStyles.HexNumber, Nothing, Address) Then Return Nothing
+        If Not Integer.TryParse(Line.Substring(Start + 1, 2), NumberStyles.HexNumber, Nothing, Address) Then Return Nothing
         If Not Loggers.ContainsKey(Address) Then Return Nothing
         Console.WriteLine("<- " & Line)
         Return Loggers(Address).Answer(Line.Substring(Start + 3))
