@@ -269,7 +269,7 @@ Partial Public Class clsLoggerInterfacemain
     Public Function Temp2RealValue(ByVal HexFullFileName As String, ByVal FileName As String) As Long
         Dim t1 As System.Threading.Thread
         t1 = New System.Threading.Thread(Sub()
-
+                                             GeneratetheodorLogs(HexFullFileName, FileName)
                                          End Sub)
         t1.Start()
         t1.Join()

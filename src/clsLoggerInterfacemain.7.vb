@@ -87,7 +87,6 @@ Tbl1R1:
                                             m_Bloack_Counter += 1
                                             StrRecived(i) = StrRecived(i).Replace("EOB", "")
                                             StrRecived(i) = StrRecived(i).Replace("EOD", "")
-                                            StrRecived(i) = StrRecived(i).Replace("|", "")
                                             Dim DayLogStrx() As String
 
                                             DayLogStrx = Split(StrRecived(i), "|")
@@ -471,9 +470,10 @@ Tblperto:
                                 s_buffer = ""
                                 isfinish = True
                                 m_Real_FileShow = m_Real_Fileavg
-                                ' Protocol 9 starts the form's finishing timer; the block protocol
-                                ' does not.
-                                frmMain.tmrFinishreadLog.Enabled = True
+                                ' Protocol 9 starts the main window's finishing timer; the block
+                                ' protocol does not. This runs on the port's thread, whose default
+                                ' instance would be another, hidden frmMain.
+                                CType(Application.OpenForms("frmMain"), frmMain).tmrFinishreadLog.Enabled = True
                             Else
 
                             End If

@@ -29,7 +29,7 @@ Public Class StationViewTests
             Dim Channels = {"Temperature Celcius(C)", "Humidity Percent(%)", "Wind speed Meter per second(m/s)", "Air Pressure Hecto Pascal(hPa)"}
             Assert.Equal(Channels.Concat(Channels).ToArray(), GridRows(Main))
             Assert.DoesNotContain(Main.DGRD.Rows.Cast(Of DataGridViewRow), Function(R) CSng(R.Cells("SensorValue").Value) = 0 OrElse Math.Abs(CSng(R.Cells("SensorValue").Value)) = 99999)
-            Assert.Equal("There is 5 unread log(s).", Main.LabelLogCount.Text)
+            Assert.Equal("There is 30 unread log(s).", Main.LabelLogCount.Text)
             Dim First = Values(Main)
             Dim OnlineFile = Path.Combine(Online, Now.ToString("yyyyMMdd"), "Online" & Now.ToString("yyyy_MM_dd") & ".txt")
             Assert.True(WaitFor(Function() File.ReadAllLines(OnlineFile).Length >= 3, 60))
@@ -64,7 +64,7 @@ Public Class StationViewTests
             Assert.Equal("Date,Time,Temperature,Humidity,Wind speed,Air Pressure,", Cancelled(0))
             Assert.Equal(Cancelled(0), Rest(0))
             Assert.InRange(Cancelled.Length - 1, 1, 3)
-            Assert.Equal(5, Cancelled.Length + Rest.Length - 2)
+            Assert.Equal(30, Cancelled.Length + Rest.Length - 2)
             Assert.All(Cancelled.Skip(1).Concat(Rest.Skip(1)), Sub(L) Assert.Matches("^20\d\d/\d\d/\d\d,\d\d:\d\d:\d\d,(-?\d+(\.\d+)?,){4}$", L))
             Assert.Equal(0L, Main.BUS_Interface.GetUnreadLogCount(1))
             Assert.Empty(D.Texts)
@@ -76,14 +76,13 @@ Public Class StationViewTests
         StandIn(11)
         Dim Folder = NewFolder()
         SetSetting("SaveLogsAuto", "True", "SaveLogsAutopath", Folder)
-        LogDatetime = Nothing ' as at the program's start: no record read yet
         Using D As New Dialogs
             Dim Main = MainForm()
             Dim DayFile = Path.Combine(Folder, "LordabexLogger" & Now.ToString("yyyyMMdd") & ".csv")
-            Assert.True(WaitFor(Function() File.Exists(DayFile) AndAlso File.ReadAllLines(DayFile).Length = 6, 60))
+            Assert.True(WaitFor(Function() File.Exists(DayFile) AndAlso File.ReadAllLines(DayFile).Length = 31, 60))
             Assert.Equal("Date,Time,Temperature,Humidity,Wind speed,Air Pressure,", File.ReadAllLines(DayFile)(0))
             Assert.True(WaitFor(Function() Main.LabelLogCount.Text = "There is 0 unread log(s).", 60))
-            Assert.Equal(6, File.ReadAllLines(DayFile).Length)
+            Assert.Equal(31, File.ReadAllLines(DayFile).Length)
             Assert.Empty(D.Texts)
         End Using
     End Sub
@@ -96,7 +95,7 @@ Public Class StationViewTests
             Main.Timer1.Enabled = False
             Main.btnclearlogs.PerformClick()
             Main.BUS_Interface.Scan_BUS()
-            Assert.Equal(15L, Main.BUS_Interface.GetUnreadLogCount(1))
+            Assert.Equal(90L, Main.BUS_Interface.GetUnreadLogCount(1))
             Main.btnclearlogs.PerformClick()
             Assert.Equal("Logs have been cleared." & vbCrLf, Main.txtReadlogStatus.Text)
             Assert.Equal(0L, Main.BUS_Interface.GetUnreadLogCount(1))
@@ -120,13 +119,6 @@ End Class
 ''' <summary>The rules under the station view: Scan_BUS's module count and Read_a_log's records.</summary>
 Public Class BusRuleTests
     Inherits UiTest
-
-    Private Function Bus() As clsLoggerInterfacemain
-        Dim B As New clsLoggerInterfacemain With {.ProtocolID = 11}
-        B.SPort.PortName = Port
-        B.SPort.Open()
-        Return B
-    End Function
 
     <Theory>
     <InlineData(1, "Terminated 1")>

@@ -27,6 +27,14 @@ Public Module Ui
         Threading.Thread.Sleep(500)
     End Sub
 
+    ''' <summary>A bus of the program's own on the stand-in's port, with no window.</summary>
+    Public Function Bus() As clsLoggerInterfacemain
+        Dim B As New clsLoggerInterfacemain With {.ProtocolID = 11}
+        B.SPort.PortName = Port
+        B.SPort.Open()
+        Return B
+    End Function
+
     ''' <summary>Sets single values, keeping the others.</summary>
     Public Sub SetSetting(ParamArray NameValues() As String)
         Using Key = Registry.LocalMachine.CreateSubKey(RegAdd)
@@ -88,6 +96,13 @@ End Module
 ''' <summary>Closes the main window after each test, passed or failed.</summary>
 Public MustInherit Class UiTest
     Implements IDisposable
+
+    ''' <summary>The shared state as the program's start leaves it.</summary>
+    Public Sub New()
+        status = ""
+        isfinish = False
+        LogDatetime = Nothing
+    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         CloseMain()

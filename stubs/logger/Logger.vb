@@ -17,10 +17,10 @@ Public Class Logger
     Public IntervalSeconds As Integer = 600
     Public Scan As Integer = 10
     Public Model As String
-    ' The log store: one record a line ("=1" average, "=2" minimum, "=3" maximum), the first Read
-    ' of them already handed out, and the time of the last record set.
-    Public Records As New List(Of String)
-    Public Read As Integer
+    ' The log store: one record each ("=1" average, "=2" minimum, "=3" maximum) with its time and
+    ' whether it was handed out; the records of the last block sent; the time of the last set.
+    Public Records As New List(Of LogRecord)
+    Public Sent As New List(Of LogRecord)
     Public LastLogged As Date
 
     Public ReadOnly Property Clock As Date
@@ -38,7 +38,7 @@ Public Class Logger
             Lines.Add(If(Protocol = 9, IdUnit & "0|X*1+0|AVG|01|X|1", IdUnit & "0 1.00 0.00"))
         Next
         ' Some record sets are already stored when the logger starts.
-        LastLogged = Clock.AddSeconds(-5 * IntervalSeconds)
+        LastLogged = Clock.AddSeconds(-30 * IntervalSeconds)
     End Sub
 
     ''' <summary>A channel's reading at a time: a slow wave around a level that suits its sensor.</summary>
@@ -67,13 +67,19 @@ Public Class Logger
         Do While (Clock - LastLogged).TotalSeconds >= IntervalSeconds
             Dim Start = LastLogged
             Dim Samples = Enumerable.Range(1, 10).Select(Function(K) Start.AddSeconds(IntervalSeconds * K / 10.0)).ToList()
-            Dim Stamp = Start.AddSeconds(IntervalSeconds).ToString("yyMMddHHmmss")
-            Records.Add("=1" & Stamp & ";" & Values(Function(C) Math.Round(Samples.Average(Function(T) Reading(C, T)), 2), ";"))
-            Records.Add("=2" & Stamp & ";" & Values(Function(C) Samples.Min(Function(T) Reading(C, T)), ";"))
-            Records.Add("=3" & Stamp & ";" & Values(Function(C) Samples.Max(Function(T) Reading(C, T)), ";"))
-            LastLogged = Start.AddSeconds(IntervalSeconds)
+            Dim Ends = Start.AddSeconds(IntervalSeconds)
+            Records.Add(New LogRecord(1, Ends, Values(Function(C) Math.Round(Samples.Average(Function(T) Reading(C, T)), 2), ";")))
+            Records.Add(New LogRecord(2, Ends, Values(Function(C) Samples.Min(Function(T) Reading(C, T)), ";")))
+            Records.Add(New LogRecord(3, Ends, Values(Function(C) Samples.Max(Function(T) Reading(C, T)), ";")))
+            LastLogged = Ends
         Loop
     End Sub
+
+    ''' <summary>Record sets as lines ("=1...;|=2...;|=3...;" + CRLF), marked as sent.</summary>
+    Private Function SetLines(Chosen As IEnumerable(Of LogRecord)) As String
+        Sent = Chosen.ToList()
+        Return String.Concat(Sent.GroupBy(Function(R) R.Stamp).Select(Function(G) String.Join("|", G.Select(Function(R) R.Text)) & vbCrLf))
+    End Function
 
     ''' <summary>The answer to one command (address already taken off), or Nothing for none.</summary>
     Public Function Answer(Command As String) As String
@@ -129,18 +135,45 @@ Public Class Logger
             Case Command = "ZRT"
                 Return Values(Function(C) Reading(C, Clock), "|") & vbCr
             Case Command = "N"
-                Return "=" & (Records.Count - Read) & vbCr
+                Return "=" & Records.Where(Function(R) Not R.Read).Count() & vbCr
             Case Command = "E"
-                If Read >= Records.Count Then Return "=" & vbCr
-                Read += 1
-                Return Records(Read - 1) & vbCr
+                Dim Next_ = Records.FirstOrDefault(Function(R) Not R.Read)
+                If Next_ Is Nothing Then Return "=" & vbCr
+                Next_.Read = True
+                Return Next_.Text & vbCr
             Case Command = "C"
                 Records.Clear()
-                Read = 0
                 Return ACK
+            Case Command = "ZE24"
+                ' A block of at most eight unread record sets (24 records), then EOB while more
+                ' are left, or EOD after the last.
+                Dim Unread = Records.Where(Function(R) Not R.Read).ToList()
+                Dim Stamps = Unread.Select(Function(R) R.Stamp).Distinct().Take(8).ToList()
+                Return SetLines(Unread.Where(Function(R) Stamps.Contains(R.Stamp))) & If(Stamps.Count < Unread.Select(Function(R) R.Stamp).Distinct().Count(), "EOB", "EOD") & vbCrLf
+            Case Command = "ZEOK"
+                Sent.ForEach(Sub(R) R.Read = True)
+                Sent.Clear()
+                Return ACK
+            Case Command.StartsWith("ZEDT")
+                ' Every record set stored at or after the date, handed out at once, then END.
+                Dim From = Date.ParseExact(Command.Substring(4), "yyMMddHHmmss", Nothing)
+                Dim Lines = SetLines(Records.Where(Function(R) R.Stamp >= From))
+                Sent.ForEach(Sub(R) R.Read = True)
+                Return Lines & "END" & vbCrLf
         End Select
         Return Nothing
     End Function
+End Class
+
+Public Class LogRecord
+    Public Stamp As Date
+    Public Text As String
+    Public Read As Boolean
+
+    Public Sub New(Kind As Integer, Stamp As Date, Values As String)
+        Me.Stamp = Stamp
+        Text = "=" & Kind & Stamp.ToString("yyMMddHHmmss") & ";" & Values
+    End Sub
 End Class
 
 Module Program
