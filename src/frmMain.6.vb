@@ -24,9 +24,8 @@ Partial Public Class frmMain
         Dim error_occured As Long = 0
 
 
-        ' Correspondence is sized from tblSensors_Main_Ref as it stands here, before the table is
-        ' reloaded below.
-        ReDim Correspondence(0 To tblSensors_Main_Ref.Rows.Count - 1)
+        ' Correspondence holds one entry for each polled sensor.
+        ReDim Correspondence(0 To loggerModules.Sum(Function(m) m.Sensors.Count) - 1)
 
         BUS_Interface.AutoSampeling(False)
 
@@ -73,10 +72,9 @@ Partial Public Class frmMain
                         End If
 
                         If sensor_index >= 0 Then
-                            ' CByte throws OverflowException for row indexes above 255. An indexC
-                            ' past the end of Correspondence also throws. Either one lands in the
-                            ' catch that sets error 330, which skips both the second update and
-                            ' the tblFRCs insert.
+                            ' CByte throws OverflowException for row indexes above 255. That lands
+                            ' in the catch that sets error 330, which skips both the second update
+                            ' and the tblFRCs insert.
                             Correspondence(indexC) = CByte(sensor_index)
                             WriteLogs("[" & loggerModules(i).Sensors(j).Sensor_Name & "]: " & Math.Round(loggerModules(i).Sensors(j).Sensor_Value, 4) & ":OK")
                         Else
@@ -191,9 +189,9 @@ Partial Public Class frmMain
                             isWindSpd_Dir_Zero = False
                             WriteLogs("Wind direction should be zero too.")
                         ElseIf .Item("ChannelName").ToString.ToUpper.Contains("WIND") And .Item("ChannelName").ToString.ToUpper.Contains("DIR") Then
-                            ' A direction already stored as 0 is written as 360. Any other stored
-                            ' value is replaced by the new reading rounded to 2 places.
-                            If .Item("SensorValue") = 0 Then
+                            ' A new reading of 0 is written as 360. Any other reading is written
+                            ' rounded to 2 places.
+                            If ChannelValue = 0 Then
                                 .Item("SensorValue") = 360
                             Else
                                 .Item("SensorValue") = Math.Round(ChannelValue, 2)
