@@ -4,13 +4,6 @@ Imports System.IO
 Public Class LoggerConfigTests
     Inherits UiTest
 
-    Private Function OpenLoggerConfig() As frmMain
-        Dim Main = MainForm()
-        Main.Timer1.Enabled = False
-        Main.TabControl1.SelectedIndex = 1
-        Return Main
-    End Function
-
     Private Function Grid(Main As frmMain, Protocol As Integer) As String()
         Dim G = If(Protocol = 9, Main.DataGridViewDL400, Main.DGWDiscription)
         Return G.Rows.Cast(Of DataGridViewRow).Where(Function(R) Not R.IsNewRow).Select(Function(R) String.Join(" ", R.Cells.Cast(Of DataGridViewCell).Select(Function(C) C.Value))).ToArray()
@@ -20,7 +13,7 @@ Public Class LoggerConfigTests
     Public Sub ReadShowsTheLoggersConfiguration()
         StandIn(11)
         Using D As New Dialogs
-            Dim Main = OpenLoggerConfig()
+            Dim Main = OpenTab(1)
             Ctl(Main, "btnRead").PerformClick()
             Assert.Equal("AWS-STATION-01", Ctl(Main, "txtName").Text)
             Assert.Equal("123456", Ctl(Main, "txtserial").Text)
@@ -44,7 +37,7 @@ Public Class LoggerConfigTests
     Public Sub WriteChangesTheLoggerAndReadGivesItBack(Protocol As Integer)
         StandIn(Protocol)
         Using D As New Dialogs
-            Dim Main = OpenLoggerConfig()
+            Dim Main = OpenTab(1)
             Ctl(Main, "btnRead").PerformClick()
             Dim G = If(Protocol = 9, Main.DataGridViewDL400, Main.DGWDiscription)
             Ctl(Main, "txtName").Text = "NEW-NAME"
@@ -83,7 +76,7 @@ Public Class LoggerConfigTests
         Dim Files As New Queue(Of String)({Cfg, Other})
         Using D As New Dialogs
             D.OnForm = Sub(F) Dialogs.ChooseFile(F, Files.Dequeue())
-            Dim Main = OpenLoggerConfig()
+            Dim Main = OpenTab(1)
             Main.btnImportConfig.PerformClick()
             Assert.Equal("IMPORTED", Ctl(Main, "txtName").Text)
             Assert.Equal("777777", Ctl(Main, "txtserial").Text)
@@ -103,7 +96,7 @@ Public Class LoggerConfigTests
     Public Sub WriteRefusesAnIncompleteTabAndSendsNothing(Name As String, Serial As String, Message As String)
         StandIn(11)
         Using D As New Dialogs
-            Dim Main = OpenLoggerConfig()
+            Dim Main = OpenTab(1)
             Ctl(Main, "txtName").Text = Name
             Ctl(Main, "txtserial").Text = Serial
             Ctl(Main, "txttotalchannel").Text = "3"

@@ -4,13 +4,6 @@ Imports System.IO
 Public Class OnlyReadLogTests
     Inherits UiTest
 
-    Private Function OpenOnlyReadLog() As frmMain
-        Dim Main = MainForm()
-        Main.Timer1.Enabled = False
-        Main.TabControl1.SelectedIndex = 2
-        Return Main
-    End Function
-
     Private Function Finished(Main As frmMain) As Boolean
         Return Main.txtstatusREad.Text.Contains("All AVG Log(s) has been read.")
     End Function
@@ -24,7 +17,7 @@ Public Class OnlyReadLogTests
     Public Sub ReadLogsDownloadsEveryUnreadRecordInBlocks()
         StandIn(11)
         Using D As New Dialogs
-            Dim Main = OpenOnlyReadLog()
+            Dim Main = OpenTab(2)
             Main.btnReadlogs.PerformClick()
             Assert.True(WaitFor(Function() Finished(Main), 60))
             WaitFor(Function() False, 2)
@@ -50,7 +43,7 @@ Public Class OnlyReadLogTests
     Public Sub ReadLogsWithoutAWmoCodeSendsNothing()
         StandIn(11)
         Using D As New Dialogs
-            Dim Main = OpenOnlyReadLog()
+            Dim Main = OpenTab(2)
             Main.txtwmocode.Text = ""
             Main.btnReadlogs.PerformClick()
             Assert.Equal({"Please enter WMOCode."}, D.Texts)
@@ -63,7 +56,7 @@ Public Class OnlyReadLogTests
         StandIn(9)
         Dim From = Now.AddHours(-2)
         Using D As New Dialogs
-            Dim Main = OpenOnlyReadLog()
+            Dim Main = OpenTab(2)
             Ctl(Main, "txtdt").Text = From.ToString("yyyy/MM/dd HH:mm:ss")
             Ctl(Main, "btnReadEDT").PerformClick()
             Assert.True(WaitFor(Function() Finished(Main), 30))

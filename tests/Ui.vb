@@ -73,6 +73,14 @@ Public Module Ui
         Return Main
     End Function
 
+    ''' <summary>The main window on one of its tabs, polling off as that tab's click leaves it.</summary>
+    Public Function OpenTab(Index As Integer) As frmMain
+        Dim Main = MainForm()
+        Main.Timer1.Enabled = False
+        Main.TabControl1.SelectedIndex = Index
+        Return Main
+    End Function
+
     Public Sub CloseMain()
         Dim Main As frmMain = Global.WelreLix.My.MyProject.Forms.frmMain
         Main.Timer1.Enabled = False
