@@ -148,8 +148,9 @@ Public Class Logger
                 ' A block of at most eight unread record sets (24 records), then EOB while more
                 ' are left, or EOD after the last.
                 Dim Unread = Records.Where(Function(R) Not R.Read).ToList()
-                Dim Stamps = Unread.Select(Function(R) R.Stamp).Distinct().Take(8).ToList()
-                Return SetLines(Unread.Where(Function(R) Stamps.Contains(R.Stamp))) & If(Stamps.Count < Unread.Select(Function(R) R.Stamp).Distinct().Count(), "EOB", "EOD") & vbCrLf
+                Dim UnreadStamps = Unread.Select(Function(R) R.Stamp).Distinct().ToList()
+                Dim Stamps = UnreadStamps.Take(8).ToList()
+                Return SetLines(Unread.Where(Function(R) Stamps.Contains(R.Stamp))) & If(Stamps.Count < UnreadStamps.Count, "EOB", "EOD") & vbCrLf
             Case Command = "ZEOK"
                 Sent.ForEach(Sub(R) R.Read = True)
                 Sent.Clear()
