@@ -4,6 +4,9 @@ Imports System.IO
 Public Class StationViewTests
     Inherits UiTest
 
+    ''' <summary>A CSV row of the logs: date, time and the four channels' values.</summary>
+    Public Const CsvRow As String = "^20\d\d/\d\d/\d\d,\d\d:\d\d:\d\d,(-?\d+(\.\d+)?,){4}$"
+
     Private Function NewFolder() As String
         Dim Folder = Path.Combine(Path.GetTempPath(), "station" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(Folder)
@@ -65,7 +68,7 @@ Public Class StationViewTests
             Assert.Equal(Cancelled(0), Rest(0))
             Assert.InRange(Cancelled.Length - 1, 1, 3)
             Assert.Equal(30, Cancelled.Length + Rest.Length - 2)
-            Assert.All(Cancelled.Skip(1).Concat(Rest.Skip(1)), Sub(L) Assert.Matches("^20\d\d/\d\d/\d\d,\d\d:\d\d:\d\d,(-?\d+(\.\d+)?,){4}$", L))
+            Assert.All(Cancelled.Skip(1).Concat(Rest.Skip(1)), Sub(L) Assert.Matches(CsvRow, L))
             Assert.Equal(0L, Main.BUS_Interface.GetUnreadLogCount(1))
             Assert.Empty(D.Texts)
         End Using
@@ -142,7 +145,7 @@ Public Class BusRuleTests
         B.Scan_BUS()
         Dim Rows = Enumerable.Range(1, 3).Select(Function(I) B.Read_a_log()(0)).ToArray()
         B.SPort.Close()
-        Assert.Matches("^20\d\d/\d\d/\d\d,\d\d:\d\d:\d\d,(-?\d+(\.\d+)?,){4}$", Rows(0))
+        Assert.Matches(StationViewTests.CsvRow, Rows(0))
         Assert.Equal(Date.ParseExact(Rows(0).Substring(0, 10), "yyyy/MM/dd", Nothing), LogDatetime)
         Assert.Equal({"", ""}, Rows.Skip(1).ToArray())
     End Sub
