@@ -120,7 +120,7 @@ Public Class clsDataBase
 
             Return 2
         Finally
-
+            conn.Close()
 
         End Try
 
@@ -273,6 +273,7 @@ Public Class clsDataBase
 
                     Catch ex As Exception
                         WriteLogs("usp_UpdateValueOfSensorsByJoinSensorType_LoggerModuleID: " & ex.Message, "Error_Log")
+                        conn.Close()
                         Return 1
                     End Try
                 End If
@@ -355,6 +356,7 @@ Public Class clsDataBase
                         WriteLogs("usp_tblSamplings_Insert_For_Station()-1: " & ex.Message, "Error_Log")
                         ' The first failing row ends the loop with 1. Earlier rows stay inserted
                         ' because there is no transaction.
+                        conn.Close()
                         Return 1
                     End Try
 
@@ -418,6 +420,7 @@ Public Class clsDataBase
                             End If
                         Catch ex As Exception
                             WriteLogs("usp_tblSamplings_Insert_For_Station()-1: " & ex.Message, "Error_Log")
+                            conn.Close()
                             Return 1
                         End Try
                     End With
@@ -473,6 +476,7 @@ Public Class clsDataBase
                     ' then the loop stops with 1. Rows already inserted remain.
                     WriteLogs("usp_tblFRCs_Insert_For_Station:" & WMOCode & ex.Message, "Error_Log")
                     WriteLogs("WMOCode:" & WMOCode & "JoinSensorType_LoggerModuleID:" & tblSensors.Rows(i)("JoinSensorType_LoggerModuleID"), "Error_Log")
+                    conn.Close()
                     Return 1
                 End Try
 
@@ -501,6 +505,7 @@ Public Class clsDataBase
             cmd.ExecuteNonQuery()
 
         Catch ex As Exception
+            conn.Close()
             Return 1
         End Try
         conn.Close()
@@ -577,6 +582,7 @@ Public Class clsDataBase
 
 
                 Catch ex As Exception
+                    conn.Close()
                     Return 1
                 End Try
             End With
@@ -750,10 +756,10 @@ Public Class clsDataBase
             str = Format(Now(), "yyyyMMdd")
 
 
-            If Not System.IO.Directory.Exists(CA.GetConfigItem(RegPath, "LoggingPath") & str) Then
-                System.IO.Directory.CreateDirectory(CA.GetConfigItem(RegPath, "LoggingPath") & str)
-            End If
             Try
+                If Not System.IO.Directory.Exists(CA.GetConfigItem(RegPath, "LoggingPath") & str) Then
+                    System.IO.Directory.CreateDirectory(CA.GetConfigItem(RegPath, "LoggingPath") & str)
+                End If
                 ' Opened in append mode, so every call adds one timestamped line to the day's
                 ' file.
                 Dim writer As New System.IO.StreamWriter(CA.GetConfigItem(RegPath, "LoggingPath") & str & "\LordabexLoggerConfgurator_DB_" & Format(Now(), "yyyy_MM_dd") & ".txt", True)

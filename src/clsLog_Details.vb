@@ -37,7 +37,9 @@ Public Class clsLog_Details
             ' why index+2 is both tested and parsed.
             If Log_Bytes(index) = 255 Or Log_Bytes(index) = 254 Then
                 If Log_Bytes(index + 1) = 255 Then
-                    If Log_Bytes(index + 2) = 50 Then
+                    ' A record needs its 24 header bytes; a header cut off at the end of the
+                    ' buffer is not read.
+                    If Log_Bytes(index + 2) = 50 And index + 23 < Log_Bytes.Count Then
                         Dim L As Log = Nothing
                         ' The timestamp is ASCII digits in yyyyMMddHHmmss order at offsets +2 to
                         ' +15.
@@ -63,6 +65,9 @@ Public Class clsLog_Details
                         L.Data = New List(Of Single)
                         ' Samples begin at offset +32. Bytes +24 to +31 are not read.
                         Dim Inddex2 = index + 32
+                        ' A record whose samples run past the buffer (a truncated transfer) is
+                        ' dropped; the records before it are kept.
+                        If Inddex2 + 2 * L.LogQuantity > Log_Bytes.Count Then Exit For
                         For index2 = 1 To L.LogQuantity
                             tmpBytes = New List(Of Byte)
                             tmpBytes.Add(Log_Bytes(Inddex2))

@@ -88,7 +88,7 @@ Partial Public Class clsLoggerInterfacemain
 
                     Catch ex As Exception
                         For K As Long = 0 To Sensors.Count - 1
-                            If Sensors(K).Sensor_Name = "T_Sea" Then
+                            If Sensors(K).Sensor_Name = "T_Sea" Or Sensors(K).Sensor_Name = "Wave_Direction" Then
                                 Sensors(K).Sensor_Value = 99999
                                 Sensors(K).Sensor_LastUpdate = "1900/01/01 00:00:00"
                             End If
@@ -434,8 +434,10 @@ Partial Public Class clsLoggerInterfacemain
         Dim natural, mnt, sec As Integer
         Dim decimals, minute, seconde, fminutes, dd2 As Single
         Dim result As String
-        natural = Int(dd1)
-        decimals = dd1 - natural
+        ' Fix and Abs keep a southern or western (negative) position's degrees, minutes and
+        ' seconds the same as its northern or eastern twin's, with the sign on the degrees.
+        natural = Fix(dd1)
+        decimals = Math.Abs(dd1 - natural)
 
         fminutes = decimals * 60
         mnt = Int(fminutes)
@@ -446,8 +448,9 @@ Partial Public Class clsLoggerInterfacemain
         sec = Int(seconde)
         dd2 = seconde - sec
 
-        'rounding off the seconds
+        'rounding off the seconds; a full minute carries over
         sec = sec + IIf(dd2 >= 0.5, 1, 0)
+        If sec = 60 Then sec = 0 : mnt += 1
 
         result = Format(natural, "00") + "." + Format(mnt, "00") + Format(sec, "00")
         Return result

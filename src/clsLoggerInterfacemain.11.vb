@@ -92,6 +92,7 @@ Partial Public Class clsLoggerInterfacemain
                                             ' an error.
                                             LogLine += CStr(Val(LineFields(17))) + Space(25 - Len(Val(LineFields(17)).ToString))
                                             LogLine += CStr(Val(LineFields(2))) + Space(25 - Len(Val(LineFields(2)).ToString))
+                                            SensorAg = SensorAg + 1
                                         ElseIf (Fext = ".HIW") Then
                                             LogLine += CStr(Val(LineFields(9))) + Space(25 - Len(Val(LineFields(9)).ToString))
                                             LogLine += CStr(Val(LineFields(8))) + Space(25 - Len(Val(LineFields(8)).ToString))
@@ -157,6 +158,8 @@ Partial Public Class clsLoggerInterfacemain
                         ' The first 8 lines are skipped as the file header.
                         For SensorAg = 8 To TempLogs.Count - 1
                             LogLine = TempLogs(SensorAg)
+                            ' The empty piece after the final line break is no reading.
+                            If LogLine = "" Then Continue For
                             Try
                                 LogTime = CDate(Trim(LogLine.Substring(0, 20)))
                                 Dim DeviationInMinutes As Long
@@ -212,16 +215,16 @@ Partial Public Class clsLoggerInterfacemain
 
                             ReadCount += 1
                         Next
+                        ' Only a file read to its end is renamed. The new name no longer ends in
+                        ' ".TXT", so the file is not read again; if Rename fails it is silently
+                        ' read again next call.
+                        Try
+                            Rename(WaveFile(CNT), WaveFile(CNT).ToUpper.Replace(".TXT", ".READ"))
+                        Catch ex As Exception
+                        End Try
                     Catch ex As Exception
                     End Try
                 End If
-                ' Runs for every listed file, matched or not. The new name no longer ends in
-                ' ".TXT", so the file is not read again; if Rename fails it is silently read again
-                ' next call.
-                Try
-                    Rename(WaveFile(CNT), WaveFile(CNT).ToUpper.Replace(".TXT", ".READ"))
-                Catch ex As Exception
-                End Try
 
             Next
             Return ReadCount

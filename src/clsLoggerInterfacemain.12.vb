@@ -15,7 +15,6 @@ Partial Public Class clsLoggerInterfacemain
                     Bus_Busy = False
                     Return ""
             End Select
-            Bus_Busy = False
 
             While Bus_Busy : Application.DoEvents() : End While
             Bus_Busy = True
@@ -235,29 +234,30 @@ Partial Public Class clsLoggerInterfacemain
 
         'open file
         Try
-            ' A failure here is ignored, and the writers after the one that failed are not
-            ' replaced.
             srLogs = New System.IO.StreamWriter(m_Temp_File)
             srLogsAVG = New System.IO.StreamWriter(m_Temp_Fileavg)
             srLogsMAx = New System.IO.StreamWriter(m_Temp_Filemax)
             srLogsMIN = New System.IO.StreamWriter(m_Temp_Filemin)
         Catch ex As Exception
+            ' Without its files the download is not started.
+            WriteLogs("GetLogs error for files:" & ex.Message)
+            Bus_Busy = False
+            Exit Function
         End Try
 
         status = "WaitFor01ZResponse"
         WriteLogs("sending $01ZE24")
         SPort.Write("$01ZE24" & vbCrLf)
-        ' The timeout timer is stopped right after the command, so it does not limit the download,
-        ' and Bus_Busy is still True when this method returns.
-        tmrWaitingTimeout.Enabled = False
+        ' Bus_Busy is still True when this method returns. The timeout stays armed: a logger that
+        ' does not answer releases the bus (tmrWaitingTimeout_Tick); each block stops it.
 
     End Function
     Public Function DeleteGarbageChars(ByVal strIn As String) As String
         Dim strOut As String = strIn
         Try
-            ' Returns the text after the first '='. For "01=ABC", pos is 2, and Mid from position
-            ' 3 gives "ABC". With no '=', pos is -1, Mid gets start 0 and throws, so the input
-            ' comes back unchanged.
+            ' Returns the text from the first '=' on, the '=' kept, since the record tags (=1, =2,
+            ' =3) begin with it. For "01=ABC", pos is 2, and Mid from position 3 gives "=ABC". With
+            ' no '=', pos is -1, Mid gets start 0 and throws, so the input comes back unchanged.
             Dim pos As Long = strIn.IndexOf("=")
             strOut = Mid(strIn, pos + 1, strIn.Length - pos)
             Return (strOut)
@@ -282,6 +282,7 @@ Partial Public Class clsLoggerInterfacemain
             Dim sr As New StreamReader(sw)
             Dim s_ As String = ""
             s_ = sr.ReadToEnd
+            sr.Close()
             Dim arr_() As String = Split(s_, vbCrLf)
             If arr_(2) = "" Then GoTo leave_
             Dim date1 As String = Format(System.DateTime.Now, "yyyy/MM/dd")
@@ -344,9 +345,8 @@ leave_:
                 Dim sensorsHeader_ = ""
                 Dim dummy_ As String() = Split(sensorsHeader, ",", , vbTextCompare)
                 For i As Integer = 0 To dummy_.Count - 1
-                    ' A sensor name longer than 25 characters throws here, which ends the
-                    ' conversion before any data row is written.
-                    sensorsHeader_ += dummy_(i) & Space(25 - (dummy_(i).Length))
+                    ' A sensor name longer than 25 characters is kept whole.
+                    sensorsHeader_ += dummy_(i).PadRight(25)
 
                 Next
                 outFile_.Write("DATE" & Space(25 - "DATE".Length) & "Time" & Space(25 - "Time".Length) & sensorsHeader_)
@@ -414,6 +414,7 @@ leave_:
 
                 End While
             Catch ex As Exception
+                WriteLogs("GeneratetheodorLogs error:" & ex.Message)
             End Try
             outFile_.Flush()
             outFile_.Close()

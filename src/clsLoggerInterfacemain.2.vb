@@ -269,6 +269,7 @@ Partial Public Class clsLoggerInterfacemain
                             CommandType = 0
                             tmrWaitingTimeout.Interval = 1000
                             Waiting_timeout = False
+                            Buff_Ready = False
                             LastIndex = 0
                             tmrWaitingTimeout.Enabled = True
                             SPort.Write(TempSendArray.ToArray, 0, TempSendArray.Count)
@@ -411,6 +412,8 @@ Partial Public Class clsLoggerInterfacemain
                             System.Windows.Forms.Application.DoEvents()
                         End While
                         tmrWaitingTimeout.Enabled = False
+                        ' A step without a reply ends the setting with "no response".
+                        If Not Buff_Ready Then Return 2
                         If (Buff_Ready) Then
                             If Not res_buffer.Contains("Year") Then
                                 Bus_Busy = False
@@ -430,6 +433,7 @@ Partial Public Class clsLoggerInterfacemain
                             System.Windows.Forms.Application.DoEvents()
                         End While
                         tmrWaitingTimeout.Enabled = False
+                        If Not Buff_Ready Then Return 2
                         If (Buff_Ready) Then
                             If Not res_buffer.Contains("Month") Then
                                 Bus_Busy = False
@@ -448,6 +452,7 @@ Partial Public Class clsLoggerInterfacemain
                             System.Windows.Forms.Application.DoEvents()
                         End While
                         tmrWaitingTimeout.Enabled = False
+                        If Not Buff_Ready Then Return 2
                         If (Buff_Ready) Then
                             If Not res_buffer.Contains("Day") Then
                                 Bus_Busy = False
@@ -467,6 +472,7 @@ Partial Public Class clsLoggerInterfacemain
                             System.Windows.Forms.Application.DoEvents()
                         End While
                         tmrWaitingTimeout.Enabled = False
+                        If Not Buff_Ready Then Return 2
                         If (Buff_Ready) Then
                             If Not res_buffer.Contains("Hour") Then
                                 Bus_Busy = False
@@ -486,6 +492,7 @@ Partial Public Class clsLoggerInterfacemain
                             System.Windows.Forms.Application.DoEvents()
                         End While
                         tmrWaitingTimeout.Enabled = False
+                        If Not Buff_Ready Then Return 2
                         If (Buff_Ready) Then
                             If Not res_buffer.Contains("Minute") Then
                                 Bus_Busy = False
@@ -574,7 +581,9 @@ Partial Public Class clsLoggerInterfacemain
                         ' When IsConnected is False, nothing is sent and 2 is returned.
                         If IsConnected() Then
                             Dim dt As DateTime
+                            Dim Attempts As Integer = 0
                             Do
+                                Attempts += 1
                                 Dim TempBuf As New List(Of Byte)
                                 Dim TempSnap As SNAP
                                 ' This is the count of whole seconds between dtDateTime and
@@ -627,7 +636,9 @@ Partial Public Class clsLoggerInterfacemain
                                 Else
                                     Throw New Exception("User Define :4")
                                 End If
-                            Loop While CInt(Math.Abs(DateDiff(DateInterval.Second, dtDateTime, dt))) > 5
+                            Loop While CInt(Math.Abs(DateDiff(DateInterval.Second, dtDateTime, dt))) > 5 And Attempts < 10
+                            ' A logger that answers but does not take the time fails after ten tries.
+                            If CInt(Math.Abs(DateDiff(DateInterval.Second, dtDateTime, dt))) > 5 Then Return 1
                             Bus_Busy = False
                             LastIndex = 0
                             Return 0
@@ -648,17 +659,17 @@ Partial Public Class clsLoggerInterfacemain
                         For RetryCount = 0 To 9
                             Console.ForegroundColor = ConsoleColor.Yellow
                             TempConverter = New List(Of Byte)
-                            Dim tempseconds = Convert.ToUInt32(Math.Abs(DateDiff(DateInterval.Second, Now, New DateTime(1970, 1, 1, 0, 0, 0))))
-                            TempConverter.Add(Val(Now.ToString("ss")))
-                            TempConverter.Add(Val(Now.ToString("mm")))
-                            TempConverter.Add(Val(Now.ToString("HH")))
-                            TempConverter.Add(Val(Now.ToString("dd")))
-                            TempConverter.Add(Val(Now.ToString("MM")))
+                            Dim tempseconds = Convert.ToUInt32(Math.Abs(DateDiff(DateInterval.Second, dtDateTime, New DateTime(1970, 1, 1, 0, 0, 0))))
+                            TempConverter.Add(Val(dtDateTime.ToString("ss")))
+                            TempConverter.Add(Val(dtDateTime.ToString("mm")))
+                            TempConverter.Add(Val(dtDateTime.ToString("HH")))
+                            TempConverter.Add(Val(dtDateTime.ToString("dd")))
+                            TempConverter.Add(Val(dtDateTime.ToString("MM")))
                             ' The year is sent high byte first: 2024 gives 7, then 232. The field
                             ' order is second, minute, hour, day, month, year, with command byte
                             ' 13 last.
-                            TempConverter.Add(Val(Now.ToString("yyyy")) \ 256)
-                            TempConverter.Add(Val(Now.ToString("yyyy")) Mod 256)
+                            TempConverter.Add(Val(dtDateTime.ToString("yyyy")) \ 256)
+                            TempConverter.Add(Val(dtDateTime.ToString("yyyy")) Mod 256)
                             TempConverter.Add(13)
                             TempSendArray = New List(Of Byte)
                             TempSendArray.AddRange(Encoder(TempConverter.ToArray, 0).ToArray)
@@ -687,8 +698,8 @@ Partial Public Class clsLoggerInterfacemain
                                 ' DateTime throws, which is answered with 12.
                                 Dim GetBackDateTime As DateTime = GetDateTime(0)
                                 ' The setting is accepted only when the read-back time is within 5
-                                ' seconds of the local clock. Otherwise 11 (&HB) is returned.
-                                If Math.Abs(DateDiff(DateInterval.Second, GetBackDateTime, Now)) <= 5 Then
+                                ' seconds of the requested time. Otherwise 11 (&HB) is returned.
+                                If Math.Abs(DateDiff(DateInterval.Second, GetBackDateTime, dtDateTime)) <= 5 Then
                                     'OK
                                     Buff_Ready = False
                                     Return 0

@@ -9,7 +9,7 @@ Partial Public Class clsLoggerInterfacemain
 
     ''' <summary>
     ''' Only protocol 11 is handled. It sends N and expects "=" followed by a number, so "=42" gives
-    ''' 42.
+    ''' 42. No reply, a reply without "=" and any other protocol give 0.
     ''' </summary>
     Public Function GetUnreadLogCount( _
     ByVal LoggerIndex As Long) As Long
@@ -46,21 +46,21 @@ Partial Public Class clsLoggerInterfacemain
                             Return CLng(res_buffer)
                         Else
                             Bus_Busy = False
-                            Return CLng("")
+                            Return 0
                         End If
                     Else
                         Bus_Busy = False
-                        Return CLng("")
+                        Return 0
                     End If
                 Case Else
 
 
             End Select
             Bus_Busy = False
-            Return ""
+            Return 0
         Catch ex As Exception
             Bus_Busy = False
-            Return ""
+            Return 0
         Finally
             ' Finally clears Bus_Busy on every exit, including exceptions, so the next request is
             ' not blocked.
@@ -315,6 +315,7 @@ Partial Public Class clsLoggerInterfacemain
         Dim ErrorCode As Long
 
 
+        Try
         Select Case m_ProtocolID
             ' Protocols 1, 11 and 111 probe addresses 1 to 256 (k from 0 to &HFF, sent as k + 1).
             ' Each probe waits a fixed second after the write, plus up to three seconds for the
@@ -474,12 +475,12 @@ Partial Public Class clsLoggerInterfacemain
 
                                     Else
                                         SPort.Write("$" & HexAddress(k + 1) & "R" & HexAddress(i) & vbCr)
-                                        WriteLogs("$" & HexAddress(k + 1) & "R:[" & res_buffer & "]")
                                     End If
                                     While Not Buff_Ready And Not Waiting_timeout
                                         Application.DoEvents()
                                     End While
                                     tmrWaitingTimeout.Enabled = False
+                                    WriteLogs("$" & HexAddress(k + 1) & "R:[" & res_buffer & "]")
 
                                     If Buff_Ready = True Then
                                         Try
@@ -566,6 +567,8 @@ Partial Public Class clsLoggerInterfacemain
                 End While
                 Bus_Busy = True
                 dataloggers.Clear()
+                ' Both addresses answering count as two loggers.
+                Logger_Count = 2
                 For k = 0 To 1
                     res_buffer = ""
                     Waiting_timeout = False
@@ -727,17 +730,16 @@ Partial Public Class clsLoggerInterfacemain
 
                             End If
                         Else
-                            ' Here Logger_Count is k + 1, the address that did not answer, not k
-                            ' as in the branch for protocols 1, 11 and 111. m_mod_count is
-                            ' compared against this value.
-                            Logger_Count = k + 1
+                            ' As for protocols 1, 11 and 111, Logger_Count is k, the number of
+                            ' addresses before this one. m_mod_count is compared against it.
+                            Logger_Count = k
 
 
                         End If
                     Else
                         Try
-                            ' As above, the count stored is the silent address, k + 1.
-                            Logger_Count = k + 1
+                            ' As above, the count stored is the number of answering addresses, k.
+                            Logger_Count = k
 
                         Catch ex As Exception
 
@@ -757,6 +759,11 @@ Partial Public Class clsLoggerInterfacemain
                 End If
 
         End Select
+        Catch ex As Exception
+            ' A reply too short for the parsing above throws; the bus is given back first.
+            Bus_Busy = False
+            Throw
+        End Try
 
 
     End Sub

@@ -35,8 +35,8 @@ Partial Public Class clsLoggerInterfacemain
                 Try
                     ' Under Option Strict Off the registry string is converted to Boolean. A value
                     ' that cannot convert throws, and the outer Catch ends the poll with the bus
-                    ' released. With And, GetRegKey is called even when ProtocolID is not 11.
-                    If (ProtocolID = 11 And GetRegKey("Software\Lordabex\AWS\Config", "PARTO-ADV-CMD")) Or ProtocolID = 9 Then
+                    ' released. AndAlso reads it only for protocol 11.
+                    If (ProtocolID = 11 AndAlso GetRegKey("Software\Lordabex\AWS\Config", "PARTO-ADV-CMD")) Or ProtocolID = 9 Then
                         res_buffer = ""
                         Waiting_timeout = False
                         Buff_Ready = False
@@ -181,7 +181,7 @@ Partial Public Class clsLoggerInterfacemain
                 Bus_Busy = True
                 WriteLogs(" PARTO-ADV-CMD:[" & GetRegKey("Software\Lordabex\AWS\Config", "PARTO-ADV-CMD") & "] ,ProtocolID=" & ProtocolID)
                 Try
-                    If (ProtocolID = 11 And GetRegKey("Software\Lordabex\AWS\Config", "PARTO-ADV-CMD")) Or ProtocolID = 9 Then
+                    If (ProtocolID = 11 AndAlso GetRegKey("Software\Lordabex\AWS\Config", "PARTO-ADV-CMD")) Or ProtocolID = 9 Then
                         res_buffer = ""
                         Waiting_timeout = False
                         Buff_Ready = False

@@ -122,7 +122,7 @@ Partial Public Class clsLoggerInterfacemain
                     End Try
                     Total_logs = T_SEA_logs + T_AV_logs + GPS_logs
                     If Total_logs > 0 Then
-                        ReDim Preserve result_str(Total_logs)
+                        ReDim Preserve result_str(Total_logs - 1)
                         Dim l1 As Long
                         For l1 = 0 To Total_logs - 1
                             Try
@@ -168,7 +168,7 @@ Partial Public Class clsLoggerInterfacemain
 
                     End Try
                     If Total_logs > 0 Then
-                        ReDim Preserve result_str(Total_logs)
+                        ReDim Preserve result_str(Total_logs - 1)
                         Dim l1 As Long
                         For l1 = 0 To Total_logs - 1
                             Try
@@ -211,7 +211,7 @@ Partial Public Class clsLoggerInterfacemain
 
                     End Try
                     If Total_logs > 0 Then
-                        ReDim Preserve result_str(Total_logs)
+                        ReDim Preserve result_str(Total_logs - 1)
                         Dim l1 As Long
                         For l1 = 0 To Total_logs - 1
                             Try
@@ -246,7 +246,7 @@ Partial Public Class clsLoggerInterfacemain
                 Try
                     Total_logs = Check_Gdp_Folder_For_LOGS(CA.GetConfigItem("Software\Lordabex\AWS\Config", "GDP_OBSV_PATH"), GDP_GPS_logs)
                     If Total_logs > 0 Then
-                        ReDim Preserve result_str(Total_logs)
+                        ReDim Preserve result_str(Total_logs - 1)
                         For l1 = 0 To Total_logs - 1
                             Dim rec() As String
                             Try
@@ -264,7 +264,7 @@ Partial Public Class clsLoggerInterfacemain
                                     If IsNumeric(rec(l2)) Then
                                         str2 = str2 + Trim(rec(l2)).ToString + Space(25 - Trim(rec(l2)).ToString.Length)
                                     Else
-                                        str2 = str2 + "99999" + Space(21)
+                                        str2 = str2 + "99999" + Space(20)
                                     End If
 
                                 Next
@@ -831,7 +831,7 @@ exit_:
                                         part_str = part_str.Replace("24:00", "00:00")
                                         log_date = log_date.AddDays(1)
                                     End If
-                                    str2 = Format(log_date, "yyyy/MM/dd") + Space(15) + " "
+                                    str2 = Format(log_date, "yyyy/MM/dd") + Space(15)
                                     last_readout = Format(log_date, "yyyy/MM/dd")
                                     str2 = str2 + part_str + Space(25 - part_str.Length)
                                     last_readout = last_readout + " " + part_str
@@ -869,8 +869,8 @@ exit_:
                             If last_date.Year = 2020 And Not Now.Year = 2020 Then
                             Else
                                 m.SetValue("LastReadOut", last_readout)
-                                m.Close()
                             End If
+                            m.Close()
                         Catch ex As Exception
 
                         End Try
@@ -1046,10 +1046,10 @@ exit_:
                         End Try
                         chunks = Split(values_str, ";", , CompareMethod.Text)
                         For cc0 = 0 To chunks.Count - 1
-                            If Not chunks(cc0).Contains("=") Then
-                                ' Chunks containing "=" are skipped. The first two characters of
-                                ' the others are dropped, so "A 12.5" gives 12.5, and an
-                                ' unparsable value becomes 99999.
+                            If Not chunks(cc0).Contains("=") And chunks(cc0) <> "" Then
+                                ' Chunks containing "=" and empty ones are skipped. The first two
+                                ' characters of the others are dropped, so "A 12.5" gives 12.5, and
+                                ' an unparsable value becomes 99999.
                                 value_str = Trim(chunks(cc0).Substring(2))
                                 Try
                                     value_sng = CSng(value_str)

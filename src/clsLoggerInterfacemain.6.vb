@@ -35,10 +35,11 @@ Partial Public Class clsLoggerInterfacemain
 
 
                 Try
-                    ' With no loggers configured, the bus is released and a single empty string is
-                    ' returned.
+                    ' With no loggers configured, the bus is released, sampling goes on as before
+                    ' and a single empty string is returned.
                     If Logger_Count <= 0 Then
                         Bus_Busy = False
+                        If m_auto_sample Then SamplingTimer.Enabled = True
 
                         ReDim Preserve Result(0)
                         Result(0) = ""
@@ -95,14 +96,18 @@ Partial Public Class clsLoggerInterfacemain
                         srLogsMAx = New StreamWriter(m_Temp_Filemax)
                         srLogsMIN = New StreamWriter(m_Temp_Filemin)
                     Catch ex As Exception
+                        ' Without its files the read is not started.
+                        WriteLogs("GetLogs error for files:" & ex.Message)
+                        Bus_Busy = False
+                        Return Nothing
                     End Try
 
                     ' Tells the receive handler which reply to expect next.
                     status = "WaitFor01ZEDTResponse"
                     WriteLogs("sending $01ZEDT" & dt)
                     ' dt is sent exactly as given, between the command prefix and CR/LF.
+                    ' The timeout stays armed: a logger that does not answer releases the bus.
                     SPort.Write("$01ZEDT" & dt & vbCrLf)
-                    tmrWaitingTimeout.Enabled = False
 
                 Catch ex As Exception
                 Finally

@@ -555,9 +555,11 @@ Tblperto:
     End Sub
 
     Public Sub tmrWaitingTimeout_Tick() Handles tmrWaitingTimeout.Elapsed
-        ' Disabling itself makes the timeout fire once per arming.
+        ' Disabling itself makes the timeout fire once per arming. A log download that gets no
+        ' answer in time gives the bus back, since no reply will release it.
         tmrWaitingTimeout.Enabled = False
         Waiting_timeout = True
+        If status = "WaitFor01ZResponse" Or status = "WaitFor01ZEDTResponse" Then Bus_Busy = False
     End Sub
 
     Private Sub tmrMonoReceive_Elapsed() Handles tmrMonoReceive.Elapsed

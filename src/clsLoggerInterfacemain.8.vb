@@ -193,11 +193,11 @@ Partial Public Class clsLoggerInterfacemain
 
         strPath = Format(Now(), "yyyyMMdd")
 
-        If Not System.IO.Directory.Exists(My.Application.Info.DirectoryPath & "/" & strPath) Then
-            System.IO.Directory.CreateDirectory(My.Application.Info.DirectoryPath & "/" & strPath)
-        End If
-
         Try
+            If Not System.IO.Directory.Exists(My.Application.Info.DirectoryPath & "/" & strPath) Then
+                System.IO.Directory.CreateDirectory(My.Application.Info.DirectoryPath & "/" & strPath)
+            End If
+
             Try
                 Dim objWriter As New System.IO.StreamWriter(My.Application.Info.DirectoryPath & "/" & strPath & "\" & "JalbetecLoggerConfigurator" & Format(Now(), "yyyy_MM_dd") & ".txt", True)
                 objWriter.WriteLine(Format(Now(), "yyyy/MM/dd HH:mm:ss") & ":" & log)
@@ -223,7 +223,8 @@ Partial Public Class clsLoggerInterfacemain
             If CA.GetConfigItem("Software\Lordabex\AWS\Config", "EVENTLOGMAINSERVICE") = True Then
                 Try
                     Dim cmd As New SqlCommand
-                    Dim Con As New SqlConnection
+                    ' Using closes the connection on a failed call too.
+                    Using Con As New SqlConnection
 
                     Con.ConnectionString = GetRegKey("Software\Lordabex\AWS\Config", "OBSDBConnectionString")
                     cmd.Connection = Con
@@ -242,6 +243,7 @@ Partial Public Class clsLoggerInterfacemain
                     cmd.ExecuteNonQuery()
 
                     Con.Close()
+                    End Using
                 Catch ex As Exception
                 End Try
             End If
@@ -257,9 +259,9 @@ Partial Public Class clsLoggerInterfacemain
             Dim ret As Object
 
             BaseRegKey = Registry.LocalMachine
-            ' Opens the key writable, so the process needs write access to it under HKLM. A
-            ' missing key or value, or any error, returns "".
-            RegKey = BaseRegKey.OpenSubKey(KeyAddress, True)
+            ' Opens the key for reading, which needs no write access under HKLM. A missing key or
+            ' value, or any error, returns "".
+            RegKey = BaseRegKey.OpenSubKey(KeyAddress)
             ret = RegKey.GetValue(DataName)
             If (ret Is Nothing) Then
                 ret = ""
@@ -287,12 +289,12 @@ Partial Public Class clsLoggerInterfacemain
 
             strPath = Format(Now(), "yyyyMMdd")
 
-            ' LoggingPath is joined directly to the date folder, so it must end with a path
-            ' separator.
-            If Not System.IO.Directory.Exists(CA.GetConfigItem("Software\Lordabex\AWS\Config", "LoggingPath") & strPath) Then
-                System.IO.Directory.CreateDirectory(CA.GetConfigItem("Software\Lordabex\AWS\Config", "LoggingPath") & strPath)
-            End If
             Try
+                ' LoggingPath is joined directly to the date folder, so it must end with a path
+                ' separator.
+                If Not System.IO.Directory.Exists(CA.GetConfigItem("Software\Lordabex\AWS\Config", "LoggingPath") & strPath) Then
+                    System.IO.Directory.CreateDirectory(CA.GetConfigItem("Software\Lordabex\AWS\Config", "LoggingPath") & strPath)
+                End If
                 Try
                     Dim objWriter As New System.IO.StreamWriter(CA.GetConfigItem("Software\Lordabex\AWS\Config", "LoggingPath") & strPath & "\" & "LordabexLoggerConfgurator_Port_" & Format(Now(), "yyyy_MM_dd") & ".txt", True)
                     If ShowDatetime Then
@@ -337,7 +339,7 @@ Partial Public Class clsLoggerInterfacemain
                 Return "Temperature"
             Case "10", "11", "12", "14", "16", "17", "18", "19", "1C", "1F", "25", "CE", "E1", "15", "3B"
                 Return "Wind Speed"
-            Case "27", "28", "29", "2A", "2B", "2C", "CF", "E0", "FC"
+            Case "27", "28", "29", "2A", "2B", "2C", "CF", "E0"
                 Return "Wind Direction"
             Case "30", "31", "32", "36"
                 Return "Precipitation"

@@ -12,14 +12,14 @@ Partial Public Class clsLoggerInterfacemain
 
 
     Public Function TROPOS_Decoder(Inp As Byte()) As List(Of SNAP)
+        Dim rst As New List(Of SNAP)
         Try
-            Dim rst As New List(Of SNAP)
             Dim FravmeTerminatorIndex As Integer
 
             ' Each pass peels one frame off the front of Inp, and the loop continues only
             ' while the rest starts with SYNC &H54 and HDB2 &HA0. Because of And, both Inp(0)
             ' and Inp(1) are read, so input shorter than two bytes throws and the Catch
-            ' returns an empty list.
+            ' returns the frames decoded so far.
             Do While (Inp(0) = &H54 And Inp(1) = &HA0)
 
                 ' TemInp2 is Inp without SYNC and HDB2. Index 0 is HDB1, 1 and 2 go to
@@ -82,9 +82,9 @@ Partial Public Class clsLoggerInterfacemain
             Loop
             Return rst
         Catch ex As Exception
-            ' Any exception discards frames already decoded. A frame with fewer than five
-            ' bytes after SYNC and HDB2 also lands here.
-            Return New List(Of SNAP)
+            ' A truncated frame (fewer than five bytes after SYNC and HDB2) lands here; the
+            ' frames before it are kept.
+            Return rst
         End Try
 
     End Function
@@ -630,9 +630,8 @@ Partial Public Class clsLoggerInterfacemain
 
             Dim Temp As List(Of Byte)
 
-            ' The timer is started once for all modules, not restarted per module.
+            ' Each module gets its own 10 s wait.
             tmrWaitingTimeout.Interval = 10000
-            tmrWaitingTimeout.Enabled = True
 
             For Each Lufft As clsModule_Details In Lufft_Module_List
 
@@ -663,11 +662,13 @@ Partial Public Class clsLoggerInterfacemain
                 If Lufft.Channels(1).Channel_Name.Trim.Length > 0 Then
                     Channels_Active += 2
                 End If
+                tmrWaitingTimeout.Enabled = True
                 SPort.Write(b, 0, b.Count)
 
                 Do While Waiting_timeout = False And Buff_Ready = False
                     Application.DoEvents()
                 Loop
+                tmrWaitingTimeout.Enabled = False
                 If Buff_Ready Then
                     'Decode LoggerData from received data
                     For Each Channel As clsChannel_Details In Lufft.Channels
@@ -855,7 +856,7 @@ Partial Public Class clsLoggerInterfacemain
                             Sensors.Add(S)
                         Next
                     Else
-                        OCEANOR_ParamDetector = -700
+                        Return -700
                     End If
                     Exit For
                 End If

@@ -132,9 +132,9 @@ Public Class clsModule_Details
             Return _Channels
         End Get
         Set(value As List(Of clsChannel_Details))
-            ' Assigning appends to the current channels instead of replacing them. Assigning
+            ' Assigning replaces the current channels with a copy of the list. Assigning
             ' Nothing throws ArgumentNullException.
-            _Channels.AddRange(value)
+            _Channels = New List(Of clsChannel_Details)(value)
         End Set
     End Property
 

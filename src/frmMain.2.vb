@@ -49,10 +49,8 @@ Partial Public Class frmMain
 
                     For i As Integer = 0 To igw.dataloggers.Count - 1
                         For j As Integer = 0 To igw.dataloggers.Item(i).Sensors.Count - 1
-                            ' Pads each name to a 25-character column. A name longer than 25 makes
-                            ' Space throw ArgumentException, and the outer catch then skips the
-                            ' grid fill as well.
-                            totalText += igw.dataloggers.Item(i).Sensors.Item(j).Sensor_Name & Space(25 - (igw.dataloggers.Item(i).Sensors.Item(j).Sensor_Name.ToString.Length))
+                            ' Pads each name to a 25-character column; a longer name is kept whole.
+                            totalText += igw.dataloggers.Item(i).Sensors.Item(j).Sensor_Name.ToString.PadRight(25)
                         Next
                     Next
 
@@ -205,8 +203,6 @@ Partial Public Class frmMain
         ' Overwrites the picker so the clock written later is the current time.
         If (CheckBoxsynchdatetime.Checked = True) Then
             DateTimePickerSynch.Value = Now
-            btnRead.Enabled = True
-            btnWrite.Enabled = True
         End If
         ' Any failure in this block skips the remaining port settings after it.
         Try
@@ -265,7 +261,7 @@ Partial Public Class frmMain
             If (GetRegKey(regAdd, "ProtocolID") = "9") Then
                 ' Rows.Count includes the new-entry row at the bottom when users can add rows,
                 ' hence the - 1.
-                If DataGridViewDL400.Rows.Count - 1 = CInt(txttotalchannel.Text) Then
+                If IsNumeric(txttotalchannel.Text) AndAlso DataGridViewDL400.Rows.Count - 1 = CInt(txttotalchannel.Text) Then
 
                 Else
                     MsgBox("Total channel counts is not match to defined channels.")
@@ -274,7 +270,7 @@ Partial Public Class frmMain
                     Exit Sub
                 End If
             Else
-                If DGWDiscription.Rows.Count - 1 = CInt(txttotalchannel.Text) Then
+                If IsNumeric(txttotalchannel.Text) AndAlso DGWDiscription.Rows.Count - 1 = CInt(txttotalchannel.Text) Then
 
                 Else
                     MsgBox("Total channel counts is not match to defined channels.")

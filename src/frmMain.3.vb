@@ -107,7 +107,8 @@ Partial Public Class frmMain
                     End If
                     ReDim Preserve lineread(i + 1)
                     Dim readresult() As String = BUS_Interface.Read_a_log
-                    If (readresult(0) <> "" And readresult(0) <> Nothing) Then
+                    ' A read that gives no result is skipped; the logs read so far are saved.
+                    If readresult IsNot Nothing AndAlso (readresult(0) <> "" And readresult(0) <> Nothing) Then
                         Application.DoEvents()
                         lineread(i + 1) = readresult(0)
                         readlogs += 1
@@ -127,7 +128,7 @@ Partial Public Class frmMain
                 If count > 0 Then createCSVfile(lineread)
 
             Catch ex As Exception
-
+                txtReadlogStatus.AppendText("Reading logs error: " & ex.Message & vbNewLine)
             End Try
             btnreadlog.Enabled = True
             btnclearlogs.Enabled = True
@@ -237,7 +238,7 @@ Partial Public Class frmMain
         End If
         ' The grid must hold one row more than the channel total, because the last row is not
         ' counted as a channel. Example: 4 channels need 5 grid rows.
-        If (Me.DGWDiscription.Rows.Count - 1 = CInt(txttotalchannel.Text)) Then
+        If (IsNumeric(txttotalchannel.Text) AndAlso Me.DGWDiscription.Rows.Count - 1 = CInt(txttotalchannel.Text)) Then
         Else
             MsgBox("Total channels counts is not match to defined channels.")
             btnRead.Enabled = True
@@ -299,10 +300,11 @@ Partial Public Class frmMain
             If (ffilepath IsNot Nothing) Then
                 Try
                     Try
-                        Dim objWriter As New System.IO.StreamWriter(ffilepath, False)
-                        objWriter.Write(log)
-                        objWriter.Close()
+                        Using objWriter As New System.IO.StreamWriter(ffilepath, False)
+                            objWriter.Write(log)
+                        End Using
                     Catch ex As Exception
+                        txtStatus.Text = "Export to config file failed: " & ex.Message & vbNewLine
                     End Try
                 Finally
 
@@ -324,6 +326,9 @@ Partial Public Class frmMain
         Dim objFileStream As FileStream
         Dim objStreamReader As StreamReader
         Dim singlesensor() As String
+        ' The field where the channel lines start: 10 after the nine key fields, 5 in the older
+        ' layout.
+        Dim firstChannel As Integer = 10
         Try
             If (OpenFileDialog1.FileName <> "") Then
                 ffilepath = OpenFileDialog1.FileName
@@ -378,7 +383,12 @@ Partial Public Class frmMain
                 objStreamReader = New StreamReader(objFileStream)
 
             Catch ex As Exception
-
+                txtStatus.AppendText("Config file can not be opened: " & ex.Message & vbNewLine)
+                btnRead.Enabled = True
+                btnWrite.Enabled = True
+                btnImportConfig.Enabled = True
+                btnSaveconfig.Enabled = True
+                Exit Sub
             End Try
         End If
         Dim myresponse As String = ""
@@ -414,6 +424,7 @@ Partial Public Class frmMain
             ' channel count and interval in fields 0 to 4. Otherwise field 0 is the header and
             ' fields 1 to 9 follow the ADDRESS to INTERVAL order written by btnSaveconfig_Click.
             If singlesensor(0).Contains("Version") Then
+                firstChannel = 5
                 MsgBox("ورژن فایل کانفیگ قدیمی می باشد ممکن است بعضی باکس ها پر نشوند", MsgBoxStyle.Information)
                 Dim tmparray() As String
                 ' Each value is element 1 of a split on "=", so any text after a second "=" in a
@@ -491,10 +502,10 @@ Partial Public Class frmMain
         End Try
         Try
             Dim channelnbr As String
-            ' Channel lines start at field 10, after the header and the nine key fields. The final
-            ' field is the empty text after the last ";". Example: header, 9 keys and 3 channels
-            ' give fields 0 to 13, and rows come from fields 10 to 12.
-            For i As Integer = 10 To singlesensor.Count - 2
+            ' Channel lines start at firstChannel. The final field is the empty text after the
+            ' last ";". Example: header, 9 keys and 3 channels give fields 0 to 13, and rows come
+            ' from fields 10 to 12.
+            For i As Integer = firstChannel To singlesensor.Count - 2
                 DGWDiscription.Rows.Add()
                 channelnbr = singlesensor(i)
                 channelnbr = Replace(channelnbr, vbLf, "")
@@ -513,13 +524,14 @@ Partial Public Class frmMain
                 ' token is the packed id, code and resolution block.
                 Dim alarm_low As String = spltarr(1)
                 Dim alarm_top As String = spltarr(2)
-                ' Row i-10 is the row just added, because the grid was cleared before this loop.
-                DGWDiscription.Rows.Item(i - 10).Cells(1).Value = PTN_ID_to_Name(Val("&h" + sensorname))
-                DGWDiscription.Rows.Item(i - 10).Cells(2).Value = PTN_ID_to_Unit(Val("&h" + unit))
-                DGWDiscription.Rows.Item(i - 10).Cells(3).Value = resolution
-                DGWDiscription.Rows.Item(i - 10).Cells(4).Value = alarm_low
-                DGWDiscription.Rows.Item(i - 10).Cells(5).Value = alarm_top
-                DGWDiscription.Rows.Item(i - 10).Cells(0).Value = id
+                ' Row i-firstChannel is the row just added, because the grid was cleared before
+                ' this loop.
+                DGWDiscription.Rows.Item(i - firstChannel).Cells(1).Value = PTN_ID_to_Name(Val("&h" + sensorname))
+                DGWDiscription.Rows.Item(i - firstChannel).Cells(2).Value = PTN_ID_to_Unit(Val("&h" + unit))
+                DGWDiscription.Rows.Item(i - firstChannel).Cells(3).Value = resolution
+                DGWDiscription.Rows.Item(i - firstChannel).Cells(4).Value = alarm_low
+                DGWDiscription.Rows.Item(i - firstChannel).Cells(5).Value = alarm_top
+                DGWDiscription.Rows.Item(i - firstChannel).Cells(0).Value = id
                 txtStatus.AppendText("Read Channel Number" & id & ": " & channelnbr & vbNewLine)
                 txtStatus.ScrollToCaret()
                 txtStatus.Refresh()

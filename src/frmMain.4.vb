@@ -90,8 +90,9 @@ Partial Public Class frmMain
             CFGVersion = BUS_Interface.ReadLoggerVersion(1)
 
             delay(1000)
-            ' The version is characters 25 to 28 of the reply. Mid returns "" when the reply is
-            ' shorter than 25 characters.
+            ' The version is characters 25 to 28 of the reply, once CR and LF are removed as in
+            ' readingproccess. Mid returns "" when the reply is shorter than 25 characters.
+            CFGVersion = Replace(Replace(CFGVersion, vbLf, ""), vbCr, "")
             CFGVersion = Mid(CFGVersion, 25, 4)
 
         Catch ex As Exception

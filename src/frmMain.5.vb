@@ -538,8 +538,8 @@ Partial Public Class frmMain
             WriteLogs("Total Channel(s):" & Channel_HEX_Num.ToString)
             ReDim Correspondence(tblSensors_Main_Ref.Rows.Count - 1)
 
-        Catch
-
+        Catch ex As Exception
+            WriteLogs("Primary Initilization error: " & ex.Message)
         End Try
     End Sub
 

@@ -68,7 +68,7 @@ Partial Public Class frmMain
                         If BUS_Interface.ProtocolID = 71 Or BUS_Interface.ProtocolID = 72 Or BUS_Interface.ProtocolID = 73 Then
                             sensor_index = Fill_Sensor_in_Table(tblSensors_Main_Ref, loggerModules(i).Sensors(j).Sensor_Name, Math.Round(loggerModules(i).Sensors(j).Sensor_Value, 4), loggerModules(i).Sensors(j).Sensor_LastUpdate)
                         Else
-                            sensor_index = Fill_Sensor_in_Table(tblSensors_Main_Ref, loggerModules(i).Sensors(j).Sensor_Name, Math.Round(loggerModules(i).Sensors(j).Sensor_Value, 2), LastUpdatedDateTime)
+                            sensor_index = Fill_Sensor_in_Table(tblSensors_Main_Ref, loggerModules(i).Sensors(j).Sensor_Name, loggerModules(i).Sensors(j).Sensor_Value, LastUpdatedDateTime)
                         End If
 
                         If sensor_index >= 0 Then
@@ -444,12 +444,12 @@ Partial Public Class frmMain
         busy_logfile = True
         dirname = Format(Now, "yyyyMMdd")
 
-        If Not IO.Directory.Exists(My.Application.Info.DirectoryPath & "/" & dirname) Then
-
-            IO.Directory.CreateDirectory(My.Application.Info.DirectoryPath & "/" & dirname)
-        End If
-
         Try
+            If Not IO.Directory.Exists(My.Application.Info.DirectoryPath & "/" & dirname) Then
+
+                IO.Directory.CreateDirectory(My.Application.Info.DirectoryPath & "/" & dirname)
+            End If
+
             ' Appends to one file per day inside a folder per day, both next to the executable.
             objWriter = New IO.StreamWriter(My.Application.Info.DirectoryPath & "/" & dirname & "\JalbetecLoggerConfigurator" & Format(Now, "yyyy_MM_dd") & ".txt", True)
             objWriter.WriteLine(Format(Now, "yyyy/MM/dd HH:mm:ss") & ":" & log)
@@ -491,12 +491,12 @@ Partial Public Class frmMain
                 busy_logfile = True
                 dirname = Format(Now, "yyyyMMdd")
 
-                If Not IO.Directory.Exists(CStr(GetRegKey(regAdd, "SaveLogspathOnline") & "/" & dirname)) Then
-
-                    IO.Directory.CreateDirectory(CStr(GetRegKey(regAdd, "SaveLogspathOnline") & "/" & dirname))
-                End If
-
                 Try
+                    If Not IO.Directory.Exists(CStr(GetRegKey(regAdd, "SaveLogspathOnline") & "/" & dirname)) Then
+
+                        IO.Directory.CreateDirectory(CStr(GetRegKey(regAdd, "SaveLogspathOnline") & "/" & dirname))
+                    End If
+
                     objWriter = New IO.StreamWriter(CStr(GetRegKey(regAdd, "SaveLogspathOnline") & "/" & dirname & "\Online" & Format(Now, "yyyy_MM_dd") & ".txt"), True)
                     objWriter.WriteLine(log)
                     objWriter.Close()

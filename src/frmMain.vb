@@ -87,10 +87,10 @@ Partial Public Class frmMain
             Dim oReg As RegistryKey
             Dim subKeyObj As RegistryKey
             oReg = Registry.LocalMachine
-            ' The key is opened for writing even though it is only read. Any failure, including a
-            ' missing key that leaves subKeyObj as Nothing, ends in the Catch and gives an empty
-            ' string.
-            subKeyObj = oReg.OpenSubKey(KeyAddress, True)
+            ' The key is opened for reading only, which needs no write access under HKLM. Any
+            ' failure, including a missing key that leaves subKeyObj as Nothing, ends in the Catch
+            ' and gives an empty string.
+            subKeyObj = oReg.OpenSubKey(KeyAddress)
             RetVal = subKeyObj.GetValue(DataName)
             ' A missing value also becomes an empty string, so callers can compare the result with
             ' a string without checking for Nothing.

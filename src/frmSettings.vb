@@ -40,9 +40,8 @@ Public Class frmSettings
     Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
         Control.CheckForIllegalCrossThreadCalls = False
         Try
-            ' All writes in this block share one Try: a selection left empty (for example no COM
-            ' port found) makes SetValue fail and skips every later write in the block, including
-            ' Parity.
+            ' A selection left empty (for example no COM port found) makes SetValue fail;
+            ' SetRegKey tells the user and the later writes go on.
             SetRegKey(regAdd, "COMPort", cmbConnectUsing.SelectedItem)
             SetRegKey(regAdd, "BaudRate", cmbBitPer.SelectedItem)
             SetRegKey(regAdd, "Databits", cmbDatabit.SelectedItem)
@@ -199,16 +198,15 @@ Public Class frmSettings
 
         Try
             cmbBitPer.SelectedItem = GetRegKey(regAdd, "BaudRate")
-            ' Index 0 is "110", not 9600. Likewise, index 0 is "5" for data bits and "Even" for
-            ' parity.
-            If cmbBitPer.SelectedItem = "" Then cmbBitPer.SelectedIndex = 0
+            ' Nothing stored yet gives 9600, 8 data bits and no parity.
+            If cmbBitPer.SelectedItem = "" Then cmbBitPer.SelectedItem = "9600"
         Catch ex As Exception
             cmbBitPer.SelectedItem = "9600"
         End Try
 
         Try
             cmbDatabit.SelectedItem = GetRegKey(regAdd, "Databits")
-            If cmbDatabit.SelectedItem = "" Then cmbDatabit.SelectedIndex = 0
+            If cmbDatabit.SelectedItem = "" Then cmbDatabit.SelectedItem = "8"
         Catch ex As Exception
             cmbDatabit.SelectedItem = "8"
         End Try
@@ -228,7 +226,7 @@ Public Class frmSettings
                 Case "e"
                     cmbParity.SelectedItem = "Even"
             End Select
-            If cmbParity.SelectedItem = "" Then cmbParity.SelectedIndex = 0
+            If cmbParity.SelectedItem = "" Then cmbParity.SelectedItem = "None"
         Catch ex As Exception
             cmbParity.SelectedItem = "None"
         End Try
@@ -311,18 +309,19 @@ Public Class frmSettings
 
 
     ''' <summary>
-    ''' Writes under HKLM usually need elevated rights. Any failure is swallowed, and the value is
-    ''' simply not stored.
+    ''' Writes under HKLM usually need elevated rights. A value that cannot be stored is named to
+    ''' the user.
     ''' </summary>
     Public Sub SetRegKey(ByVal KeyAddress As String, ByVal DataName As String, ByVal Value As Object)
         Try
             Dim AppKey As RegistryKey
             AppKey = Registry.LocalMachine
-            Dim k As RegistryKey = AppKey.CreateSubKey(KeyAddress)
-            k.SetValue(DataName, Value)
-            k.Close()
+            Using k As RegistryKey = AppKey.CreateSubKey(KeyAddress)
+                k.SetValue(DataName, Value)
+            End Using
             AppKey.Close()
         Catch ex As Exception
+            MsgBox(DataName & " could not be saved: " & ex.Message)
         End Try
     End Sub
     ''' <summary>
@@ -334,7 +333,7 @@ Public Class frmSettings
 
             Dim AppReg, AppKey As RegistryKey
             AppReg = Registry.LocalMachine
-            AppKey = AppReg.OpenSubKey(KeyAddress, True)
+            AppKey = AppReg.OpenSubKey(KeyAddress)
             Dim Data As Object = AppKey.GetValue(DataName)
             If Data Is Nothing Then Data = ""
             AppKey.Close()
@@ -417,6 +416,8 @@ Public Class frmSettings
                     cmbProtocolID.SelectedItem = "1 Theodor Fredrich"
                 Case 11
                     cmbProtocolID.SelectedItem = "11 LordabexDL222"
+                Case 9
+                    cmbProtocolID.SelectedItem = "9 LordabexDL400"
                 Case 111
                     cmbProtocolID.SelectedItem = "111 Theodor Fredrich1022"
                 Case 2

@@ -47,6 +47,18 @@ Public Class DatabaseRuleTests
     End Sub
 End Class
 
+''' <summary>The station database's connections (the SQL Server stand-in).</summary>
+Public Class DatabaseConnectionTests
+    <Fact>
+    Public Sub ReadingTheSensorsGivesItsConnectionBack()
+        StandIn(11)
+        Dim DB As New clsDataBase(Setting("ICSDBConnectionString") & ";Max Pool Size=1")
+        Dim Table As DataTable = Nothing
+        Assert.Equal("0 0", DB.GetSensors_Of_Station(Table, "40754", False) & " " & DB.GetSensors_Of_Station(Table, "40754", False))
+        Assert.NotEmpty(Table.Rows)
+    End Sub
+End Class
+
 ''' <summary>A poll reaching the station database (the SQL Server stand-in).</summary>
 Public Class DatabaseTests
     Inherits UiTest

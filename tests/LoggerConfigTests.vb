@@ -71,9 +71,12 @@ Public Class LoggerConfigTests
         File.WriteAllText(Cfg, "PTNDL222 CFGFILE 2.4;" & vbCrLf & "ADDRESS=01;" & vbCrLf & "VENDOR=Lordabex01;" & vbCrLf & "MODEL=DL222-XX;" & vbCrLf &
                           "VERSION=6.01;" & vbCrLf & "LOGGERNAME=IMPORTED;" & vbCrLf & "SERIALNUMBER=777777;" & vbCrLf & "CHANNELNUMBER=2;" & vbCrLf &
                           "SCAN=15;" & vbCrLf & "INTERVAL=30;" & vbCrLf & "0002010 1.00 0.00;" & vbCrLf & "0105041 2.00 0.50;" & vbCrLf)
+        Dim Old = Path.ChangeExtension(Cfg, ".old.cfg")
+        File.WriteAllText(Old, "PTNDL222 CFGFILE Version=6.01;" & vbCrLf & "LOGGERNAME=OLDER;" & vbCrLf & "SERIALNUMBER=555555;" & vbCrLf & "CHANNELNUMBER=2;" & vbCrLf &
+                          "INTERVAL=30;" & vbCrLf & "0002010 1.00 0.00;" & vbCrLf & "0105041 2.00 0.50;" & vbCrLf)
         Dim Other = Path.ChangeExtension(Cfg, ".txt")
         File.WriteAllText(Other, "just text")
-        Dim Files As New Queue(Of String)({Cfg, Other})
+        Dim Files As New Queue(Of String)({Cfg, Old, Other})
         Using D As New Dialogs
             D.OnForm = Sub(F) Dialogs.ChooseFile(F, Files.Dequeue())
             Dim Main = OpenTab(1)
@@ -85,26 +88,45 @@ Public Class LoggerConfigTests
             Assert.Equal({"00 Temperature Celcius(C) 0 1.00 0.00", "01 Wind speed Meter per second(m/s) 1 2.00 0.50"}, Grid(Main, 11))
             Assert.Empty(D.Texts)
             Main.btnImportConfig.PerformClick()
-            Assert.Equal({"File is not in Config format."}, D.Texts)
+            Assert.Equal("OLDER", Ctl(Main, "txtName").Text)
+            Assert.Equal({"00 Temperature Celcius(C) 0 1.00 0.00", "01 Wind speed Meter per second(m/s) 1 2.00 0.50"}, Grid(Main, 11))
+            Main.btnImportConfig.PerformClick()
+            Assert.Equal("File is not in Config format.", D.Texts.Last())
         End Using
     End Sub
 
     <Theory>
-    <InlineData("", "123456", "Please fill all Fields.")>
-    <InlineData("NAME", "12345", "Seial number must be 6 characters.")>
-    <InlineData("NAME", "123456", "Total channel counts is not match to defined channels.")>
-    Public Sub WriteRefusesAnIncompleteTabAndSendsNothing(Name As String, Serial As String, Message As String)
+    <InlineData("", "123456", "3", "Please fill all Fields.")>
+    <InlineData("NAME", "12345", "3", "Seial number must be 6 characters.")>
+    <InlineData("NAME", "123456", "3", "Total channel counts is not match to defined channels.")>
+    <InlineData("NAME", "123456", "three", "Total channel counts is not match to defined channels.")>
+    Public Sub WriteRefusesAnIncompleteTabAndSendsNothing(Name As String, Serial As String, Total As String, Message As String)
         StandIn(11)
         Using D As New Dialogs
             Dim Main = OpenTab(1)
             Ctl(Main, "txtName").Text = Name
             Ctl(Main, "txtserial").Text = Serial
-            Ctl(Main, "txttotalchannel").Text = "3"
+            Ctl(Main, "txttotalchannel").Text = Total
             Main.DGWDiscription.Rows.Add("00", "Temperature", "Celcius(C)", "0", "1.00", "0.00")
             Ctl(Main, "btnWrite").PerformClick()
             Assert.Equal({Message}, D.Texts)
             Assert.DoesNotContain("Write", Main.txtStatus.Text)
             Assert.DoesNotContain("$01", File.ReadAllText("/tmp/welrelix/logger.log"))
+            Assert.True(Ctl(Main, "btnWrite").Enabled)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub AddChannelFillsTheRowItAdds()
+        StandIn(11)
+        Dim Main = OpenTab(1)
+        Using Add As New Galridex.frmAddChannel
+            Add.Show()
+            Add.TextBoxzero.Text = "1"
+            Add.Button2.PerformClick()
+        End Using
+        Assert.Equal(1, Main.DGWDiscription.Rows.Cast(Of DataGridViewRow).Count(Function(R) Not R.IsNewRow))
+        Assert.Equal("1", Main.DGWDiscription.Rows(0).Cells("clmZeroing").Value)
+        Assert.Equal("1", Ctl(Main, "txttotalchannel").Text)
     End Sub
 End Class

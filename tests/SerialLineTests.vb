@@ -100,6 +100,63 @@ Public Class SerialLineTests
         Assert.True(File.Exists(Avg.Replace("\", "/")))
     End Sub
 
+    Private ReadOnly Sent As New List(Of String)
+
+    ''' <summary>
+    ''' Answers a scan as one logger without channels, and the channel count with 12; keeps every
+    ''' command in Sent.
+    ''' </summary>
+    Private Function Station(Command As String) As String()
+        Sent.Add(Command)
+        Select Case Command
+            Case "$01S" : Return {"=STATION             12345600" & vbCr}
+            Case "$01V" : Return {"=Lordabex01DL222-XX01.0006.01" & vbCr}
+            Case "$01ZCN?" : Return {"=12" & vbCr}
+        End Select
+        Return Nothing
+    End Function
+
+    ''' <summary>A bus command on its own thread, so that one that never ends fails the test.</summary>
+    Private Function WithinSeconds(Seconds As Integer, Call_ As Func(Of String)) As String
+        Dim Running = Task.Run(Call_)
+        Return If(Running.Wait(Seconds * 1000), Running.Result, "still waiting for the bus")
+    End Function
+
+    <Theory>
+    <InlineData(9)>
+    <InlineData(11)>
+    Public Sub ADownloadThatGetsNoAnswerGivesTheBusBack(Protocol As Integer)
+        SetSetting("WMOCode", "9999" & Protocol)
+        Assert.Equal("12" & vbCr, Exchange(Protocol, Function(B)
+                                                          B.Module_Count = 1
+                                                          B.Scan_BUS()
+                                                          If Protocol = 9 Then B.Read_Log_DT("240101000000") Else B.Read_All_Logs(2)
+                                                          WaitFor(Function() False, 4)
+                                                          status = "" ' as the window leaves it before the next job
+                                                          Return WithinSeconds(10, Function() B.ReadTotalChannel(1))
+                                                      End Function, AddressOf Station))
+        Assert.Contains(If(Protocol = 9, "$01ZEDT240101000000", "$01ZE24"), Sent)
+    End Sub
+
+    <Fact>
+    Public Sub ADownloadWhoseFilesCannotBeMadeIsNotStarted()
+        SetSetting("WMOCode", "88888")
+        Dim NotAFolder = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "88888")
+        If Directory.Exists(NotAFolder) Then Directory.Delete(NotAFolder, True)
+        File.WriteAllText(NotAFolder, "")
+        Try
+            Assert.Equal("12" & vbCr, Exchange(11, Function(B)
+                                                       B.Module_Count = 1
+                                                       B.Scan_BUS()
+                                                       B.Read_All_Logs(2)
+                                                       Return WithinSeconds(10, Function() B.ReadTotalChannel(1))
+                                                   End Function, AddressOf Station))
+            Assert.DoesNotContain("$01ZE24", Sent)
+        Finally
+            File.Delete(NotAFolder)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub TheFinalFileHasTheStationLineTheHeaderAndOneFixedWidthRowARecord()
         SetSetting("WMOCode", "40754", "IKAOID", "OIII", "Vendor", "Lordabex")

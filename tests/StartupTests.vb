@@ -48,6 +48,25 @@ Public Class StartupTests
     End Sub
 
     <Fact>
+    Public Sub SettingsOffers9600Baud8BitsNoParityAtFirstAndNamesWhatCannotBeSaved()
+        Settings("WMOCode", "40754", "Vendor", "Lordabex", "ProtocolID", "11")
+        Global.WelreLix.My.MyProject.Forms.frmSettings = Nothing ' as the program starts
+        Dim Shown As String = ""
+        Using D As New Dialogs
+            D.OnForm = Sub(F)
+                           Dim S = DirectCast(F, frmSettings)
+                           Shown = S.cmbBitPer.SelectedItem & " " & S.cmbDatabit.SelectedItem & " " & S.cmbParity.SelectedItem
+                           S.cmbConnectUsing.SelectedIndex = -1
+                           S.Button2.PerformClick()
+                       End Sub
+            MainForm().SettingsToolStripMenuItem.PerformClick()
+            Assert.Equal("9600 8 None", Shown)
+            Assert.Equal({"9600", "8", "n"}, {Setting("BaudRate"), Setting("Databits"), Setting("Parity")})
+            Assert.Contains(D.Texts, Function(T) T.StartsWith("COMPort could not be saved"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AboutOpensTheAboutBox()
         Start()
         Dim Title As String = Nothing
@@ -76,6 +95,12 @@ Public Class StartupTests
             Ctl(Main, "txttotalchannel").Text = "2"
             Main.DGWDiscription.Rows.Add("01", "Temperature", "Celcius(C)", "0", "1.00", "0001")
             Main.DGWDiscription.Rows.Add("02", "Humidity", "Percent(%)", "1", "2.00", "0000")
+            Ctl(Main, "txttotalchannel").Text = "two"
+            Main.btnSaveconfig.PerformClick()
+            Assert.Equal("Total channels counts is not match to defined channels.", D.Texts.Last())
+            Assert.True(Main.btnSaveconfig.Enabled)
+            Assert.False(File.Exists(Path))
+            Ctl(Main, "txttotalchannel").Text = "2"
             Main.btnSaveconfig.PerformClick()
             Dim Lines = File.ReadAllLines(Path)
             Assert.Equal("PTNDL222 CFGFILE 2.4;", Lines(0))

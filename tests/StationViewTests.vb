@@ -81,11 +81,14 @@ Public Class StationViewTests
         SetSetting("SaveLogsAuto", "True", "SaveLogsAutopath", Folder)
         Using D As New Dialogs
             Dim Main = MainForm()
-            Dim DayFile = Path.Combine(Folder, "LordabexLogger" & Now.ToString("yyyyMMdd") & ".csv")
-            Assert.True(WaitFor(Function() File.Exists(DayFile) AndAlso File.ReadAllLines(DayFile).Length = 31, 60))
-            Assert.Equal("Date,Time,Temperature,Humidity,Wind speed,Air Pressure,", File.ReadAllLines(DayFile)(0))
+            ' The thirty records span some hours, so shortly after midnight they fill two day files.
+            Dim DayFiles = Function() Directory.GetFiles(Folder, "LordabexLogger2*.csv")
+            Dim Rows = Function() DayFiles().Sum(Function(F) File.ReadAllLines(F).Length - 1)
+            Assert.True(WaitFor(Function() Rows() = 30, 60))
+            Assert.Contains(Path.Combine(Folder, "LordabexLogger" & Now.ToString("yyyyMMdd") & ".csv"), DayFiles())
+            Assert.All(DayFiles(), Sub(F) Assert.Equal("Date,Time,Temperature,Humidity,Wind speed,Air Pressure,", File.ReadAllLines(F)(0)))
             Assert.True(WaitFor(Function() Main.LabelLogCount.Text = "There is 0 unread log(s).", 60))
-            Assert.Equal(31, File.ReadAllLines(DayFile).Length)
+            Assert.Equal(30, Rows())
             Assert.Empty(D.Texts)
         End Using
     End Sub
@@ -124,11 +127,14 @@ Public Class BusRuleTests
     Inherits UiTest
 
     <Theory>
-    <InlineData(1, "Terminated 1")>
-    <InlineData(2, "Error 3")>
-    Public Sub ScanEndsWellOnlyWhenTheLoggersFoundMatchModuleCount(ModuleCount As Integer, Expected As String)
-        StandIn(11)
+    <InlineData(11, 1, 1, "Terminated 1")>
+    <InlineData(11, 1, 2, "Error 3")>
+    <InlineData(9, 1, 1, "Terminated 1")>
+    <InlineData(9, 2, 2, "Terminated 2")>
+    Public Sub ScanEndsWellOnlyWhenTheLoggersFoundMatchModuleCount(Protocol As Integer, Loggers As Integer, ModuleCount As Integer, Expected As String)
+        StandIn(Protocol, Loggers)
         Dim B = Bus()
+        B.ProtocolID = Protocol
         Dim Outcome As String = ""
         AddHandler B.Primary_Initilization_Terminated, Sub(L) Outcome = "Terminated " & L.Count
         AddHandler B.Primary_Initilization_Error, Sub(E) Outcome = "Error " & E
@@ -136,6 +142,22 @@ Public Class BusRuleTests
         B.Scan_BUS()
         B.SPort.Close()
         Assert.Equal(Expected, Outcome)
+    End Sub
+
+    <Fact>
+    Public Sub Protocol9PollsWithoutTheAdvancedCommandSettingAndCountsNoUnreadLogs()
+        StandIn(9)
+        SetSetting("PARTO-ADV-CMD", "")
+        Dim B = Bus()
+        B.ProtocolID = 9
+        Dim Polled = False
+        AddHandler B.Polling_Terminated, Sub(L) Polled = True
+        B.Scan_BUS()
+        B.ReadChannels()
+        Dim Unread = B.GetUnreadLogCount(1)
+        B.SPort.Close()
+        Assert.True(Polled)
+        Assert.Equal(0L, Unread)
     End Sub
 
     <Fact>
@@ -148,5 +170,18 @@ Public Class BusRuleTests
         Assert.Matches(StationViewTests.CsvRow, Rows(0))
         Assert.Equal(Date.ParseExact(Rows(0).Substring(0, 10), "yyyy/MM/dd", Nothing), LogDatetime)
         Assert.Equal({"", ""}, Rows.Skip(1).ToArray())
+    End Sub
+End Class
+
+''' <summary>The log and online files under the station view.</summary>
+Public Class LogFileRuleTests
+    <Fact>
+    Public Sub AnOnlineFolderThatCannotBeMadeDoesNotStopTheLog()
+        Dim NotAFolder = Path.GetTempFileName()
+        SetSetting("SaveOnlineInFie", "True", "SaveLogspathOnline", NotAFolder)
+        Using Main As New frmMain
+            Main.WriteOnline("line")
+            Assert.True(Threading.Tasks.Task.Run(Sub() Main.WriteLogs("after")).Wait(5000))
+        End Using
     End Sub
 End Class

@@ -25,13 +25,14 @@ Public Class frmAddChannel
 
         End Try
         Try
-            frmMain.DGWDiscription.Rows.Add()
-            frmMain.DGWDiscription.Rows(frmMain.DGWDiscription.Rows.Count - 1).Cells("clmSensorName").Value = Me.cmbchannel.SelectedItem
-            frmMain.DGWDiscription.Rows(frmMain.DGWDiscription.Rows.Count - 1).Cells("clmsensorUnit").Value = Me.cmbunit.SelectedItem
+            ' The values go into the row just added, which stands above the new-row placeholder.
+            Dim row As Integer = frmMain.DGWDiscription.Rows.Add()
+            frmMain.DGWDiscription.Rows(row).Cells("clmSensorName").Value = Me.cmbchannel.SelectedItem
+            frmMain.DGWDiscription.Rows(row).Cells("clmsensorUnit").Value = Me.cmbunit.SelectedItem
             ' Zero, factor and offset are stored as typed text without parsing.
-            frmMain.DGWDiscription.Rows(frmMain.DGWDiscription.Rows.Count - 1).Cells("clmZeroing").Value = Me.TextBoxzero.Text
-            frmMain.DGWDiscription.Rows(frmMain.DGWDiscription.Rows.Count - 1).Cells("clmFactor").Value = Me.TextBoxfactor.Text
-            frmMain.DGWDiscription.Rows(frmMain.DGWDiscription.Rows.Count - 1).Cells("clmOffset").Value = Me.TextBoxOffset.Text
+            frmMain.DGWDiscription.Rows(row).Cells("clmZeroing").Value = Me.TextBoxzero.Text
+            frmMain.DGWDiscription.Rows(row).Cells("clmFactor").Value = Me.TextBoxfactor.Text
+            frmMain.DGWDiscription.Rows(row).Cells("clmOffset").Value = Me.TextBoxOffset.Text
         Catch ex As Exception
 
         End Try
