@@ -166,7 +166,7 @@ Partial Public Class clsLoggerInterfacemain
 
                     End Try
                 Catch ex As Exception
-
+                    WriteLogs("ReadChannels error:" & ex.Message)
                 Finally
                     Bus_Busy = False
                     If m_auto_sample Then SamplingTimer.Enabled = True
