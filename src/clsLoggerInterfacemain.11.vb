@@ -42,8 +42,7 @@ Partial Public Class clsLoggerInterfacemain
             WaveFile = IO.Directory.GetFiles(DatawellPath)
             For CNT = 0 To WaveFile.Count - 1
                 If WaveFile(CNT).ToUpper.Contains(Fext) Then
-                    ' One Try covers the whole file, so a bad line ends that file; rows already
-                    ' added to Logs stay.
+                    ' A file that cannot be read is skipped; a bad line skips only that line.
                     Try
                         sr = New System.IO.StreamReader(WaveFile(CNT))
                         ContentsToRead = sr.ReadToEnd()
@@ -52,6 +51,7 @@ Partial Public Class clsLoggerInterfacemain
                         ' Stops one short of the last piece, which is the empty text after the
                         ' final CrLf (or an unterminated last line).
                         For SNo = 0 To TempLogs.Count - 2
+                            Try
                             LogLine = TempLogs(SNo)
                             If (Fext = "GPS.TXT") Then
                                 ' One pass turns each pair of spaces into one: four spaces become
@@ -83,7 +83,6 @@ Partial Public Class clsLoggerInterfacemain
                                 ' cells: the 10-character date plus 15 spaces, then the
                                 ' 8-character time plus 17 spaces.
                                 LogLine = LogTime.ToString("yyyy/MM/dd" & Space(15)) + LogTime.ToString("HH:mm:ss" & Space(17))
-                                CIndx += 1
                                 For SensorAg = 0 To dataloggers(0).Sensors.Count - 1
                                     If dataloggers(0).Sensors(SensorAg).Sensor_Name.ToUpper() = CName Then
                                         If (Fext = ".HIS") Then
@@ -112,8 +111,11 @@ Partial Public Class clsLoggerInterfacemain
                                         LogLine += Space(25)
                                     End If
                                 Next
+                                CIndx += 1
                                 Logs.Add(LogLine)
                             End If
+                            Catch ex As Exception
+                            End Try
                         Next
                     Catch ex As Exception
                     End Try

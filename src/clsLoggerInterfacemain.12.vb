@@ -306,6 +306,7 @@ leave_:
     ''' column header line, then one row per usable log line.
     ''' </summary>
     Public Sub GeneratetheodorLogs(ByVal HexFullFileName As String, FileName As String)
+        Dim InStream_ As FileStream = Nothing
         Try
             Dim line As String
             Dim dummy_arr() As String
@@ -313,7 +314,7 @@ leave_:
 
             ' FileShare.None keeps other readers off the raw file until it is closed;
             ' FileMode.Create truncates any earlier output file.
-            Dim InStream_ As New FileStream(HexFullFileName, FileMode.Open, FileAccess.Read, FileShare.None)
+            InStream_ = New FileStream(HexFullFileName, FileMode.Open, FileAccess.Read, FileShare.None)
             Dim OutStream_ As New FileStream(FileName, FileMode.Create, FileAccess.Write, FileShare.ReadWrite)
             Dim inFile_ As New StreamReader(InStream_)
             Dim outFile_ As New StreamWriter(OutStream_)
@@ -424,6 +425,8 @@ leave_:
             inFile_.Dispose()
 
         Catch ex As Exception
+            ' An output file that cannot be made must not leave the raw file locked.
+            If InStream_ IsNot Nothing Then InStream_.Dispose()
         End Try
 
     End Sub

@@ -561,6 +561,7 @@ Partial Public Class clsLoggerInterfacemain
     ''' protocol other than Parto. Returns 2 on timeout and 3 on an exception.
     ''' </summary>
     Function Clear_PartoLogs(LoggerIndex As Long) As Long
+        Dim BusTaken As Boolean = False
         Try
 
             Select Case m_ProtocolID
@@ -570,6 +571,7 @@ Partial Public Class clsLoggerInterfacemain
                     Loop
 
                     Bus_Busy = True
+                    BusTaken = True
 
                     res_buffer = ""
                     Waiting_timeout = False
@@ -604,8 +606,7 @@ Partial Public Class clsLoggerInterfacemain
 
 
                 Case Else
-                    Bus_Busy = False
-                    res_buffer = ""
+                    ' The bus was not taken here, so it is left to whoever holds it.
                     Return 1
 
 
@@ -615,10 +616,12 @@ Partial Public Class clsLoggerInterfacemain
             res_buffer = ""
             Return 3
         Finally
-            ' Finally runs on every path, so the bus is released and res_buffer is empty by
-            ' the time the caller sees the result.
-            Bus_Busy = False
-            res_buffer = ""
+            ' Once the bus is taken, Finally runs on every path, so the bus is released and
+            ' res_buffer is empty by the time the caller sees the result.
+            If BusTaken Then
+                Bus_Busy = False
+                res_buffer = ""
+            End If
 
         End Try
 

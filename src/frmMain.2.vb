@@ -284,8 +284,7 @@ Partial Public Class frmMain
                 aaa = Replace(aaa, vbNewLine, "")
                 aaa = Replace(aaa, vbCr, "")
                 ' Compares only the last four characters of both versions as numbers. If either is
-                ' not numeric, CInt throws and the empty catch lets the write go on without this
-                ' check.
+                ' not numeric, CInt throws and the write is refused as for a mismatch.
                 Dim vv = CInt(Strings.Right(aaa, 4))
                 Dim txttext As String = Replace(txtLoggerversion.Text, vbCr, "")
                 txttext = Strings.Right(txttext, 4)
@@ -297,7 +296,10 @@ Partial Public Class frmMain
                     Exit Sub
                 End If
             Catch ex As Exception
-
+                MsgBox("Logger Version is not supported.")
+                btnRead.Enabled = True
+                btnWrite.Enabled = True
+                Exit Sub
             End Try
 
             delay(1000)

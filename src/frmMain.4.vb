@@ -202,8 +202,8 @@ Partial Public Class frmMain
         Catch ex As Exception
 
         End Try
-        ' The Try is outside each loop, so one bad channel reply stops the rest of the table. If
-        ' the count read failed, the box still holds the earlier count.
+        ' The Try is outside each loop, so one bad channel reply stops the rest of the table. A
+        ' failed count read leaves the box empty, so the table stays empty.
         If GetRegKey(regAdd, "ProtocolID") = "9" Then
             Try
                 For I As Integer = 0 To CInt(txttotalchannel.Text) - 1
