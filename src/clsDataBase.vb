@@ -54,7 +54,6 @@ Public Class clsDataBase
 
         tblSensors = New DataTable
 
-        Dim dt As DataTable
         cmd.Connection = conn
         cmd.CommandType = CommandType.StoredProcedure
 
@@ -87,7 +86,6 @@ Public Class clsDataBase
         Dim cmd As New SqlClient.SqlCommand
         Dim conn As New SqlClient.SqlConnection
         conn.ConnectionString = m_Connection.ConnectionString
-        Dim dt As DataTable
         cmd.Connection = conn
         Try
             conn.Open()
@@ -136,7 +134,6 @@ Public Class clsDataBase
         Dim cmd As New SqlClient.SqlCommand
         Dim conn As New SqlClient.SqlConnection
         conn.ConnectionString = m_Connection.ConnectionString
-        Dim dt As DataTable
         cmd.Connection = conn
 
         cmd.CommandType = CommandType.StoredProcedure
@@ -521,7 +518,6 @@ Public Class clsDataBase
         Dim conn As New SqlClient.SqlConnection
         conn.ConnectionString = m_Connection.ConnectionString
 
-        Dim dt As DataTable
         cmd.Connection = conn
 
         cmd.CommandType = CommandType.StoredProcedure

@@ -23,7 +23,7 @@ Partial Public Class clsLoggerInterfacemain
         Dim LineFields As String()
         Dim sr As System.IO.StreamReader
         Dim ContentsToRead As String, LogTime As Date
-        Dim CIndx As Long, SNo As Integer, SensorAg As Integer, SensorName As String, CName As String, Fext As String
+        Dim CIndx As Long, SNo As Integer, SensorAg As Integer, CName As String, Fext As String
         ' Any other channel name leaves Fext unset, and the call ends in the outer Catch with 0.
         Select Case ChannelName.ToUpper
             Case "T_SEA"
@@ -247,7 +247,7 @@ Partial Public Class clsLoggerInterfacemain
         Dim ReadCount As Long
         Dim Files As String()
 
-        Dim LogLine As String, AanderaaLineTime As String
+        Dim AanderaaLineTime As String
         Dim TempLogs As String(), TempLogs2 As String()
 
         Dim sr As System.IO.StreamReader

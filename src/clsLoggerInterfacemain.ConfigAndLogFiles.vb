@@ -169,7 +169,6 @@ Partial Public Class clsLoggerInterfacemain
         Dim time1 As String = ""
         Dim temps1 As String = ""
         Dim baudrate As Long = 0
-        Dim temp_file() As String
         Dim Count As Long = 0
         Dim dumyArrayOfStrings() As String
 
@@ -309,7 +308,6 @@ leave_:
         Dim InStream_ As FileStream = Nothing
         Try
             Dim line As String
-            Dim dummy_arr() As String
             m_TempfileCreat = True
 
             ' FileShare.None keeps other readers off the raw file until it is closed;

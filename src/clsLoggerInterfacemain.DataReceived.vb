@@ -12,14 +12,12 @@ Partial Public Class clsLoggerInterfacemain
     ''' spread over several events, so text builds up in s_buffer.
     ''' </summary>
     Private Sub SPort_DataReceived(sender As Object, e As System.IO.Ports.SerialDataReceivedEventArgs) Handles SPort.DataReceived
-        Dim st As String
         Dim i As Integer = 0
         ' Any incoming data resets the idle count, so idel_counter counts tmrIdelCounter ticks
         ' since the last received data.
         idel_counter = 0
         Select Case ProtocolID
             Case 11, 111, 1
-Tbl1R1:
                 s_buffer &= SPort.ReadExisting
                 ' In the three listed states a bare CR or control character does not end a reply,
                 ' so multi-line blocks keep accumulating. Under Option Compare Text these status
@@ -285,7 +283,6 @@ Tbl1R1:
             ' Protocol 9 sends the whole reply ended by "END" with no per-block acknowledgement.
             ' The files are finalised as soon as it is parsed.
             Case 9   'metadata and data
-Tblperto:
                 '------------------------------------------------------------lordabex_logger protocol
                 s_buffer &= SPort.ReadExisting
                 If (s_buffer.Contains(vbCr) Or
@@ -618,7 +615,7 @@ Tblperto:
                 Else
                     ' A non-numeric field becomes 99999 so the field count stays unchanged.
                     ' Example: "1.5;x;" gives "1.5,99999,".
-                    StrResault = StrResault & CType(99999, String) & ","
+                    StrResault = StrResault & "99999" & ","
                 End If
             Next
             Return StrResault

@@ -226,8 +226,7 @@ Partial Public Class clsLoggerInterfacemain
                                 ' hex gives 16 seconds after 1970-01-01 00:00:00.
                                 temp = BitConverter.ToUInt32(tempList.ToArray, 0)
                                 Dim dt As New DateTime(1970, 1, 1, 0, 0, 0)
-                                Dim tests As Int64 = Convert.ToInt64(temp)
-                                dt = dt.AddSeconds(tests)
+                                dt = dt.AddSeconds(temp)
                                 Bus_Busy = False
                                 ' The "/" and ":" in this custom format string are replaced by the
                                 ' current culture's date and time separators. This result can
@@ -631,8 +630,7 @@ Partial Public Class clsLoggerInterfacemain
                                     Next
                                     temp = BitConverter.ToUInt32(tempList.ToArray, 0)
                                     dt = New DateTime(1970, 1, 1, 0, 0, 0)
-                                    Dim tests As Int64 = Convert.ToInt64(temp)
-                                    dt = dt.AddSeconds(tests)
+                                    dt = dt.AddSeconds(temp)
                                 Else
                                     Throw New Exception("User Define :4")
                                 End If

@@ -10,13 +10,9 @@ Partial Public Class clsLoggerInterfacemain
     ''' read_chan_counter decrement at the end.
     ''' </summary>
     Public Sub ReadChannels()
-        Dim res, Res_arr() As String
-        Dim ZRT As String
-        Dim cmd_addr As String
-        Dim counter As Long
+        Dim Res_arr() As String
         Dim Err_t As Boolean
         Dim ErrLab As String
-        Dim StartT As Date
 
         ErrLab = ""
         Err_t = False

@@ -1,8 +1,6 @@
 Imports System.IO
 Imports System.IO.Ports
 Imports System.Threading
-Imports WelreLix.clsModbusPlus
-Imports WelreLix.clsDataLoggerProtocol
 
 Partial Public Class clsLoggerInterfacemain
 

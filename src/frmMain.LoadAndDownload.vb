@@ -185,8 +185,6 @@ Partial Public Class frmMain
     Private Sub SaveLogAutoRaspberry()
         Try
             Dim Sensors_SN_List As String()
-            Dim bytDB() As Byte
-            Dim ReadPermitFlag As Boolean
             Dim ReadDate As Date
 
             CheckForIllegalCrossThreadCalls = False
@@ -248,12 +246,6 @@ Partial Public Class frmMain
         Try
             Dim Sensors_SN_List As String()
             Dim countd As Integer
-            Dim bytDB() As Byte
-
-            Dim tempTxt2 As String
-            Dim ReadPermitFlag As Boolean
-
-            Dim ReadDate As Date
 
             Dim sFilePath As String
             Dim sfilepath2 As String
@@ -386,14 +378,7 @@ Partial Public Class frmMain
 
     Private Sub btnReadlogs_Click(sender As Object, e As EventArgs) Handles btnReadlogs.Click
         isfinish = False
-        Dim sensorsHeader_tmp As String
         Dim Sensors_SN_List As String()
-        Dim bytDB() As Byte
-
-        Dim tempTxt2 As String
-        Dim ReadPermitFlag As Boolean
-
-        Dim ReadDate As Date
 
         If GetRegKey(regAdd, "ProtocolID") = "9" Then
             MsgBox("this feature is not active for Raspberry,please use 'Read log from' button.")
@@ -423,9 +408,9 @@ Partial Public Class frmMain
 
         ' Confirming turns automatic saving off in the registry, so it stays off on later starts.
         If GetRegKey(regAdd, "SaveLogsAuto") = True Then
-            Dim customizeDialog1 As MsgBoxResult
-            customizeDialog1 = MsgBox("If you want to read logs manually it can destroy the automatic reading logs.Do you want to continue?", MsgBoxStyle.YesNo)
-            If customizeDialog1 = MsgBoxResult.No Then
+            Dim answer As MsgBoxResult
+            answer = MsgBox("If you want to read logs manually it can destroy the automatic reading logs.Do you want to continue?", MsgBoxStyle.YesNo)
+            If answer = MsgBoxResult.No Then
                 Exit Sub
             Else
                 SetRegKey(regAdd, "SaveLogsAuto", False)

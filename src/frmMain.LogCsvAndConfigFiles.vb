@@ -32,7 +32,7 @@ Partial Public Class frmMain
         End Try
     End Sub
 
-    Private Sub Button4_Click(sender As Object, e As EventArgs) Handles btnreadlog.Click
+    Private Sub btnreadlog_Click(sender As Object, e As EventArgs) Handles btnreadlog.Click
         tblSensors_Main_Ref = New DataTable
         If (GetRegKey(regAdd, "ProtocolID") = "9") Then
             MsgBox("this feature is not active for Raspberry,please use 'Only read log' tab.")
@@ -40,8 +40,8 @@ Partial Public Class frmMain
             ' Confirming turns automatic saving off in the registry, and it stays off after this
             ' read.
             If (GetRegKey(regAdd, "SaveLogsAuto") = True) Then
-                Dim uselogName As MsgBoxResult = MsgBox("If you want to read logs manually it can destroy the automatic reading logs.Do you want to continue?", MsgBoxStyle.YesNo)
-                If uselogName = MsgBoxResult.No Then Exit Sub
+                Dim answer As MsgBoxResult = MsgBox("If you want to read logs manually it can destroy the automatic reading logs.Do you want to continue?", MsgBoxStyle.YesNo)
+                If answer = MsgBoxResult.No Then Exit Sub
                 SetRegKey(regAdd, "SaveLogsAuto", False)
             End If
             Control.CheckForIllegalCrossThreadCalls = False
@@ -136,11 +136,9 @@ Partial Public Class frmMain
         End If
     End Sub
     Private Sub createCSVfile(ByVal log() As String)
-        Dim findex As Integer
         FolderBrowserDialog1.ShowDialog()
         Dim iPath As String
         iPath = FolderBrowserDialog1.SelectedPath
-        Dim cultureI_provider As New CultureInfo("en-US")
         Dim ffilepath As String = iPath
         If ffilepath = "" Or ffilepath = Nothing Then
             ' Cancelling the folder dialog saves into the application folder. The name carries the
@@ -153,7 +151,6 @@ Partial Public Class frmMain
         Dim mylog As System.IO.StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(ffilepath, False)
         Try
             Dim count As Integer
-            findex = -1
             For count = 0 To log.Count - 1
                 If log(count) <> Nothing Then mylog.Write(log(count).ToString & vbNewLine)
             Next
@@ -191,8 +188,6 @@ Partial Public Class frmMain
         End Try
     End Sub
     Private Sub createCSVfileAuto(ByVal log() As String)
-        Dim findex As Integer
-        Dim cultureI_provider As New CultureInfo("en-US")
         Dim ffilepath As String = GetRegKey(regAdd, "SaveLogsAutopath")
         If ffilepath = "" Or ffilepath = Nothing Then
             ffilepath = My.Application.Info.DirectoryPath
@@ -203,7 +198,6 @@ Partial Public Class frmMain
         Dim mylog As System.IO.StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(ffilepath, True)
         Try
             Dim count As Integer
-            findex = -1
             For count = 0 To log.Count - 1
                 If log(count) <> Nothing Then mylog.Write(log(count).ToString & vbNewLine)
             Next

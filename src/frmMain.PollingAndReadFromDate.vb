@@ -3,8 +3,6 @@ Option Compare Text
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
-    'Required by the Windows Form Designer
-
     'for ref class to driver module to inform ending of polling
 
     ''' <summary>

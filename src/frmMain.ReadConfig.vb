@@ -104,7 +104,7 @@ Partial Public Class frmMain
             ' This compares a string with a number. An empty or non-numeric CFGVersion throws
             ' here, so the catch's message box shows and no reading is done.
             If CFGVersion >= 6 Then
-                Dim x As String = BUS_Interface.CFGEXIST(1)
+                BUS_Interface.CFGEXIST(1)
 
                 readingproccess()
             Else
@@ -468,7 +468,7 @@ Partial Public Class frmMain
         End Select
     End Function
 
-    Private Sub Button2_Click_1(sender As Object, e As EventArgs) Handles btncancel.Click
+    Private Sub btncancel_Click(sender As Object, e As EventArgs) Handles btncancel.Click
         IsCanceled = True
     End Sub
 End Class

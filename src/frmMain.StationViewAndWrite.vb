@@ -21,7 +21,6 @@ Partial Public Class frmMain
             key.Close()
             regKey.Close()
         Catch ex As Exception
-            Dim a = ex
         End Try
     End Sub
     Private Sub filldatagrid()
@@ -36,7 +35,6 @@ Partial Public Class frmMain
             Catch ex As Exception
             End Try
             Try
-                Dim igw = BUS_Interface
                 Dim totalText As String = ""
 
                 Dim totalText2 As String = ""
@@ -47,10 +45,10 @@ Partial Public Class frmMain
                 ' The header line goes out only while this path does not exist yet.
                 If Not (File.Exists(onlineFilename)) Then
 
-                    For i As Integer = 0 To igw.dataloggers.Count - 1
-                        For j As Integer = 0 To igw.dataloggers.Item(i).Sensors.Count - 1
+                    For i As Integer = 0 To BUS_Interface.dataloggers.Count - 1
+                        For j As Integer = 0 To BUS_Interface.dataloggers.Item(i).Sensors.Count - 1
                             ' Pads each name to a 25-character column; a longer name is kept whole.
-                            totalText += igw.dataloggers.Item(i).Sensors.Item(j).Sensor_Name.ToString.PadRight(25)
+                            totalText += BUS_Interface.dataloggers.Item(i).Sensors.Item(j).Sensor_Name.ToString.PadRight(25)
                         Next
                     Next
 
@@ -58,27 +56,23 @@ Partial Public Class frmMain
                 End If
                 Try
 
-                    For i As Integer = 0 To igw.dataloggers.Count - 1
+                    For i As Integer = 0 To BUS_Interface.dataloggers.Count - 1
 
 
-                        For j As Integer = 0 To igw.dataloggers.Item(i).Sensors.Count - 1
+                        For j As Integer = 0 To BUS_Interface.dataloggers.Item(i).Sensors.Count - 1
                             Dim row As Integer = DGRD.Rows.Add()
-                            DGRD.Rows(row).Cells("ChannelName").Value = igw.dataloggers.Item(i).Sensors.Item(j).Sensor_Name
-                            DGRD.Rows(row).Cells("SensorValue").Value = igw.dataloggers.Item(i).Sensors.Item(j).Sensor_Value
-                            DGRD.Rows(row).Cells("MeasurementUnit").Value = igw.dataloggers.Item(i).Sensors.Item(j).Sensor_Unit
+                            DGRD.Rows(row).Cells("ChannelName").Value = BUS_Interface.dataloggers.Item(i).Sensors.Item(j).Sensor_Name
+                            DGRD.Rows(row).Cells("SensorValue").Value = BUS_Interface.dataloggers.Item(i).Sensors.Item(j).Sensor_Value
+                            DGRD.Rows(row).Cells("MeasurementUnit").Value = BUS_Interface.dataloggers.Item(i).Sensors.Item(j).Sensor_Unit
                             DGRD.Rows(row).Cells("LastValueUpdatedDateTime").Value = Now.ToString("yyyy/MM/dd HH:mm:ss")
-                            totalText2 += igw.dataloggers.Item(i).Sensors.Item(j).Sensor_Value & Space(25 - (igw.dataloggers.Item(i).Sensors.Item(j).Sensor_Value.ToString.Length))
+                            totalText2 += BUS_Interface.dataloggers.Item(i).Sensors.Item(j).Sensor_Value & Space(25 - (BUS_Interface.dataloggers.Item(i).Sensors.Item(j).Sensor_Value.ToString.Length))
                         Next
                     Next
 
                     ' One line a poll, with every logger's values under the header's names.
                     WriteOnline(Now.ToString("yyyy/MM/dd") & Space(15) & Now.ToString("HH:mm:ss") & Space(17) & totalText2)
                 Catch ex As System.NullReferenceException
-                    Dim a = ex
-
                 End Try
-                ' Clears only the local reference; BUS_Interface itself is unchanged.
-                igw = Nothing
             Catch ex As Exception
             End Try
             Try
@@ -97,7 +91,7 @@ Partial Public Class frmMain
         End Try
     End Sub
 
-    Public Sub Timer1_Elapsed(sender As System.Object, e As System.EventArgs) Handles Timer1.Tick
+    Public Sub Timer1_Tick(sender As System.Object, e As System.EventArgs) Handles Timer1.Tick
 
         ' Keeps the tick from re-entering during the delays below. It is re-enabled here only when
         ' the port is missing; the other paths leave it off in this method.
@@ -182,7 +176,7 @@ Partial Public Class frmMain
         Return Nothing
     End Function
 
-    Private Sub Button2_Click(sender As System.Object, e As System.EventArgs) Handles btnWrite.Click
+    Private Sub btnWrite_Click(sender As System.Object, e As System.EventArgs) Handles btnWrite.Click
         Timer1.Enabled = False
         txtStatus.Text = ""
         btnRead.Enabled = False
@@ -424,8 +418,7 @@ Partial Public Class frmMain
 
                 _01G = False
                 delay(1000)
-                Dim txtDATETIMENow = DateTimePickerSynch.Value
-                BUS_Interface.SetDateTime(txtadress.Text, txtDATETIMENow)
+                BUS_Interface.SetDateTime(txtadress.Text, DateTimePickerSynch.Value)
                 If _01G = True Then
                     Me.txtStatus.AppendText("Set Date Time " & vbNewLine)
                 Else
