@@ -1214,7 +1214,7 @@ exit_:
             Case 31
                 Dim last_logtime As String = ""
                 Dim uom1 As Double
-                Dim dategg As Date
+                Dim ReadFromDate As Date
                 Dim l1 As Byte
                 l1 = dataloggers(0).Sensors.Count
                 SamplingTimer.Enabled = False
@@ -1235,22 +1235,22 @@ exit_:
                     If Trim(last_logtime) <> "" Then
                         ' The stored text is converted to a date using the current culture's date
                         ' format.
-                        dategg = last_logtime
+                        ReadFromDate = last_logtime
                     Else
-                        dategg = Format(Now, "yyyy/MM/dd") + " 00:00"
+                        ReadFromDate = Format(Now, "yyyy/MM/dd") + " 00:00"
                     End If
 
                 Catch ex As Exception
-                    dategg = Format(Now, "yyyy/MM/dd") + " 00:00"
+                    ReadFromDate = Format(Now, "yyyy/MM/dd") + " 00:00"
                 End Try
                 Try
                     If IsConnected() Then
                         Dim Second_Request As New List(Of Byte)
                         Dim tm1 As UInt32
-                        ' This is the number of seconds between 1970-01-01 and dategg, and Abs
-                        ' makes it positive. dategg is counted as if it were UTC. For example,
+                        ' This is the number of seconds between 1970-01-01 and ReadFromDate, and Abs
+                        ' makes it positive. ReadFromDate is counted as if it were UTC. For example,
                         ' 2021/01/01 00:00 gives 1609459200.
-                        tm1 = Math.Abs(DateDiff(DateInterval.Second, dategg, New DateTime(1970, 1, 1)))
+                        tm1 = Math.Abs(DateDiff(DateInterval.Second, ReadFromDate, New DateTime(1970, 1, 1)))
                         ' On a little-endian machine, Reverse sends the four time bytes most
                         ' significant first.
                         Second_Request.AddRange(BitConverter.GetBytes(tm1).Reverse())
@@ -1341,13 +1341,13 @@ exit_:
                                 Next
                                 Try
                                     str1 = Trim(Replace(last_logtime, Space(15), " "))
-                                    dategg = CDate(str1)
+                                    ReadFromDate = CDate(str1)
                                     ' AverageTime / 60 minutes is AverageTime seconds; for
                                     ' example, 600 moves the time on by 10 minutes. The stored
                                     ' pointer is therefore one interval after the record just
                                     ' returned.
-                                    dategg = dategg.AddMinutes(dataloggers(0).AverageTime / 60)
-                                    str1 = dategg.ToString("yyyy/MM/dd HH:mm:ss")
+                                    ReadFromDate = ReadFromDate.AddMinutes(dataloggers(0).AverageTime / 60)
+                                    str1 = ReadFromDate.ToString("yyyy/MM/dd HH:mm:ss")
                                     m = r.OpenSubKey("Software\Lordabex\AWS\Config", True)
                                     m.SetValue("LastReadOut", str1)
                                     m.Close()
@@ -1365,13 +1365,13 @@ exit_:
 
                             Try
                                 str1 = Trim(Replace(last_logtime, Space(15), " "))
-                                dategg = CDate(str1)
-                                dategg = dategg.AddMinutes(dataloggers(0).AverageTime / 60)
+                                ReadFromDate = CDate(str1)
+                                ReadFromDate = ReadFromDate.AddMinutes(dataloggers(0).AverageTime / 60)
                                 ' With no record in the reply, the pointer moves on one interval
                                 ' only if a further interval after the new time is already in the
                                 ' past. A gap is skipped only once later data must exist.
-                                If dategg.AddMinutes(dataloggers(0).AverageTime / 60) < Now Then
-                                    str1 = dategg.ToString("yyyy/MM/dd HH:mm:ss")
+                                If ReadFromDate.AddMinutes(dataloggers(0).AverageTime / 60) < Now Then
+                                    str1 = ReadFromDate.ToString("yyyy/MM/dd HH:mm:ss")
                                     m = r.OpenSubKey("Software\Lordabex\AWS\Config", True)
                                     m.SetValue("LastReadOut", str1)
                                     m.Close()
@@ -1413,26 +1413,26 @@ exit_:
                 Bus_Busy = True
                 Try
                     Dim last_logtime As String
-                    Dim dategg As Date
+                    Dim ReadFromDate As Date
                     Try
                         last_logtime = CA.GetConfigItem("Software\Lordabex\AWS\Config", "LASTREADOUT")
                         If Trim(last_logtime) <> "" Then
-                            dategg = last_logtime
+                            ReadFromDate = last_logtime
                         Else
-                            dategg = Format(Now, "yyyy/MM/dd") + " 00:00"
+                            ReadFromDate = Format(Now, "yyyy/MM/dd") + " 00:00"
                         End If
                     Catch ex As Exception
-                        dategg = Format(Now, "yyyy/MM/dd") + " 00:00"
+                        ReadFromDate = Format(Now, "yyyy/MM/dd") + " 00:00"
                     End Try
                     Buff_Ready = False
-                    Dim tse As Date = dategg
+                    Dim SlotTime As Date = ReadFromDate
                     ' The pointer is placed AverageValue minutes and 17 seconds before the last
                     ' stored readout. Reading continues only when Get_a_Log_by_Set_Pointer returns
                     ' 0.
-                    If Get_a_Log_by_Set_Pointer(tse.AddMinutes(-1 * AverageValue).AddSeconds(-17)) = 0 Then
+                    If Get_a_Log_by_Set_Pointer(SlotTime.AddMinutes(-1 * AverageValue).AddSeconds(-17)) = 0 Then
                         ' Slots whose averaging period ends within the last AverageValue minutes
                         ' are not requested yet.
-                        Do While tse < Now.AddMinutes(-1 * AverageValue)
+                        Do While SlotTime < Now.AddMinutes(-1 * AverageValue)
                             If Get_Next_Log() = 0 Then
                                 If RecivedSnap(0).DB1.Count > 5 Then
                                     Dim datetime_byte As New List(Of Byte)
@@ -1444,9 +1444,9 @@ exit_:
                                     ' The year is two bytes, low byte first, followed by a month
                                     ' byte and a day byte. Bytes 4-5 hold minutes of the day, so
                                     ' tmi = 615 gives 10:15.
-                                    Dim dateggg As New Date(RecivedSnap(0).DB1(0) + RecivedSnap(0).DB1(1) * 256, RecivedSnap(0).DB1(2), RecivedSnap(0).DB1(3), tmi \ 60, tmi Mod 60, 0)
+                                    Dim RecordDate As New Date(RecivedSnap(0).DB1(0) + RecivedSnap(0).DB1(1) * 256, RecivedSnap(0).DB1(2), RecivedSnap(0).DB1(3), tmi \ 60, tmi Mod 60, 0)
                                     Dim single_value As Single = 0
-                                    last_logtime = dateggg.ToString("yyyy/MM/dd") + Space(15) + dateggg.ToString("HH:mm:ss") + Space(17)
+                                    last_logtime = RecordDate.ToString("yyyy/MM/dd") + Space(15) + RecordDate.ToString("HH:mm:ss") + Space(17)
                                     str2 = ""
                                     Dim i As Long
                                     For i = 0 To TroposSensorList.Count - 1
@@ -1462,9 +1462,9 @@ exit_:
                                         single_value = BitConverter.ToSingle(datetime_byte.ToArray(), 0)
                                         str2 = str2 + single_value.ToString + Space(25 - single_value.ToString.Length)
                                     Next
-                                    ' tse is reset to the record's own time, so the next slot is
+                                    ' SlotTime is reset to the record's own time, so the next slot is
                                     ' counted from the data rather than from the stored pointer.
-                                    tse = CDate(last_logtime)
+                                    SlotTime = CDate(last_logtime)
                                     WriteLogs(last_logtime + str2)
                                     ReDim Preserve result_str(ii)
                                     result_str(ii) = last_logtime + str2
@@ -1473,16 +1473,16 @@ exit_:
 
                                 End If
                             End If
-                            ' tse advances on every pass, even when no record came back. A failed
+                            ' SlotTime advances on every pass, even when no record came back. A failed
                             ' read therefore moves on instead of asking for the same slot again.
-                            tse = tse.AddMinutes(AverageValue)
+                            SlotTime = SlotTime.AddMinutes(AverageValue)
                         Loop
                     End If
                     ' LastReadOut becomes the point where the loop stopped, which is at least one
                     ' interval past the last record's time.
                     If ii > 0 Then
                         Try
-                            str1 = tse.ToString("yyyy/MM/dd HH:mm:ss")
+                            str1 = SlotTime.ToString("yyyy/MM/dd HH:mm:ss")
 
                             m = r.OpenSubKey("Software\Lordabex\AWS\Config", True)
                             m.SetValue("LastReadOut", str1)

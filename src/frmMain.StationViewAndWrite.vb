@@ -274,12 +274,12 @@ Partial Public Class frmMain
                 End If
             End If
             Try
-                Dim aaa As String = BUS_Interface.ReadLoggerVersion(txtadress.Text)
-                aaa = Replace(aaa, vbNewLine, "")
-                aaa = Replace(aaa, vbCr, "")
+                Dim loggerVersion As String = BUS_Interface.ReadLoggerVersion(txtadress.Text)
+                loggerVersion = Replace(loggerVersion, vbNewLine, "")
+                loggerVersion = Replace(loggerVersion, vbCr, "")
                 ' Compares only the last four characters of both versions as numbers. If either is
                 ' not numeric, CInt throws and the write is refused as for a mismatch.
-                Dim vv = CInt(Strings.Right(aaa, 4))
+                Dim vv = CInt(Strings.Right(loggerVersion, 4))
                 Dim txttext As String = Replace(txtLoggerversion.Text, vbCr, "")
                 txttext = Strings.Right(txttext, 4)
                 If (CInt(txttext) = vv) Then
