@@ -19,6 +19,7 @@ Public Class DatabaseRuleTests
     <Fact>
     Public Sub AReadingGoesToEveryRowOfItsChannelExceptVirtualManualAndPresentWeather()
         Using Main As New frmMain
+            Main.BUS_Interface.tmrMonoReceive.Dispose()
             Dim T = Table("Sensor", "Temperature", "Virtual", "TEMPERATURE", "Manual Input", "temperature", "PRESENTWEATHER", "Temperature", "Sensor", "temperature", "Sensor", "Humidity")
             Dim Time = New Date(2026, 12, 15, 10, 0, 0)
             Assert.Equal(4L, Main.Fill_Sensor_in_Table(T, "Temperature", 12.345F, Time))
@@ -32,6 +33,7 @@ Public Class DatabaseRuleTests
     <Fact>
     Public Sub ANorthWindIsStoredAs360AndCalmTurnsTheDirectionTo0()
         Using Main As New frmMain
+            Main.BUS_Interface.tmrMonoReceive.Dispose()
             Dim T = Table("Sensor", "Wind speed", "Sensor", "Wind direction")
             Dim Direction = Function(Value As Single) As Double
                                 Main.Fill_Sensor_in_Table(T, "Wind direction", Value, Now)

@@ -37,6 +37,7 @@ Public Class OnlyReadLogTests
         Dim B = Bus()
         Assert.Equal(0L, B.GetUnreadLogCount(1))
         B.SPort.Close()
+        B.tmrMonoReceive.Dispose()
     End Sub
 
     <Fact>

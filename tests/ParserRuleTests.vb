@@ -21,13 +21,17 @@ Public Class ParserRuleTests
 
     <Fact>
     Public Sub AFrameCutOffAtTheEndKeepsTheFramesBeforeIt()
-        Dim Frames = New clsLoggerInterfacemain().TROPOS_Decoder({&H54, &HA0, 1, 2, 3, 4, 5, 9, 9, 0, &H54, &HA0, 1})
+        Dim Bus As New clsLoggerInterfacemain
+        Bus.tmrMonoReceive.Dispose()
+        Dim Frames = Bus.TROPOS_Decoder({&H54, &HA0, 1, 2, 3, 4, 5, 9, 9, 0, &H54, &HA0, 1})
         Assert.Single(Frames)
     End Sub
 
     <Fact>
     Public Sub ASouthernOrWesternPositionKeepsItsMinutesAndSeconds()
-        Assert.Equal("-24.3045", New clsLoggerInterfacemain().DD2DMS(-24.5125))
+        Dim Bus As New clsLoggerInterfacemain
+        Bus.tmrMonoReceive.Dispose()
+        Assert.Equal("-24.3045", Bus.DD2DMS(-24.5125))
     End Sub
 
     <Fact>
@@ -38,6 +42,7 @@ Public Class ParserRuleTests
         File.WriteAllText(Path.Combine(Folder, "OCEANOR-202401020304.TXT"), String.Join(vbCrLf, Enumerable.Repeat("header", 8)) & vbCrLf &
                           "2024/01/02 03:04:05 " & "        12.5" & vbCrLf)
         Dim Bus As New clsLoggerInterfacemain
+        Bus.tmrMonoReceive.Dispose()
         Dim Rows As New List(Of String)
         Assert.Equal(1L, Bus.OCEANOR_ReadLastLogFrom(Folder, Rows))
         Assert.Single(Rows)

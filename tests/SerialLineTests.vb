@@ -41,6 +41,7 @@ Public Class SerialLineTests
                     Dim Result = Call_(Bus)
                     Done.Cancel()
                     Bus.SPort.Close()
+                    Bus.tmrMonoReceive.Dispose()
                     Return Result
                 End Using
             Finally
@@ -163,7 +164,9 @@ Public Class SerialLineTests
         sensorsHeader = "Date,Time,Temperature,Humidity,"
         Dim Temp = Path.GetTempFileName(), Real = Path.GetTempFileName()
         File.WriteAllLines(Temp, {"=1240102030405;12.345;45;", "=1240102031405;13;46.06;"})
-        Call New clsLoggerInterfacemain().Temp2RealValue(Temp, Real)
+        Dim Bus As New clsLoggerInterfacemain
+        Bus.tmrMonoReceive.Dispose()
+        Bus.Temp2RealValue(Temp, Real)
         Dim Column = Function(S As String) S.PadRight(25)
         Assert.Equal({Column("40754") & Column("OIII") & Column("Lordabex"),
                       Column("DATE") & Column("Time") & Column("Date") & Column("Time") & Column("Temperature") & Column("Humidity") & Column(""),

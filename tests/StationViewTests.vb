@@ -141,6 +141,7 @@ Public Class BusRuleTests
         B.Module_Count = ModuleCount
         B.Scan_BUS()
         B.SPort.Close()
+        B.tmrMonoReceive.Dispose()
         Assert.Equal(Expected, Outcome)
     End Sub
 
@@ -156,6 +157,7 @@ Public Class BusRuleTests
         B.ReadChannels()
         Dim Unread = B.GetUnreadLogCount(1)
         B.SPort.Close()
+        B.tmrMonoReceive.Dispose()
         Assert.True(Polled)
         Assert.Equal(0L, Unread)
     End Sub
@@ -167,6 +169,7 @@ Public Class BusRuleTests
         B.Scan_BUS()
         Dim Rows = Enumerable.Range(1, 3).Select(Function(I) B.Read_a_log()(0)).ToArray()
         B.SPort.Close()
+        B.tmrMonoReceive.Dispose()
         Assert.Matches(StationViewTests.CsvRow, Rows(0))
         Assert.Equal(Date.ParseExact(Rows(0).Substring(0, 10), "yyyy/MM/dd", Nothing), LogDatetime)
         Assert.Equal({"", ""}, Rows.Skip(1).ToArray())
@@ -180,6 +183,7 @@ Public Class LogFileRuleTests
         Dim NotAFolder = Path.GetTempFileName()
         SetSetting("SaveOnlineInFie", "True", "SaveLogspathOnline", NotAFolder)
         Using Main As New frmMain
+            Main.BUS_Interface.tmrMonoReceive.Dispose()
             Main.WriteOnline("line")
             Assert.True(Threading.Tasks.Task.Run(Sub() Main.WriteLogs("after")).Wait(5000))
         End Using

@@ -85,6 +85,7 @@ Public Module Ui
         Dim Main As frmMain = Global.WelreLix.My.MyProject.Forms.frmMain
         Main.Timer1.Enabled = False
         Main.BUS_Interface.SPort.Close()
+        Main.BUS_Interface.tmrMonoReceive.Dispose()
         Main.Dispose()
         Global.WelreLix.My.MyProject.Forms.frmMain = Nothing
     End Sub
